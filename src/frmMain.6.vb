@@ -1,0 +1,201 @@
+Imports System.IO
+
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    'Written for the Export Excel
+    Private g As Object
+    Private l As Object
+    Private q As String
+
+    Public Sub CommonVatAnnexureNONHQ(ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, ByVal formname As String)
+        Dim reader As StreamReader
+        Dim stearLine As StreamReader
+        Dim SheetName As Object
+        Dim dt As New DataTable
+        Dim ln As String
+        Dim Query As String
+        Dim tmpArr As String()
+        Dim mFrmrow As Long
+        Dim mTorow As Long
+        Dim lstArr As String()
+        Dim mcellvalue As Object
+        Dim i As Integer
+        Dim j As Object
+        Dim mvalue As Object
+        Dim MARYCD As Object = Nothing
+        Dim UNIMGR As Object
+        Dim arra(100) As String
+        Dim arrb(100) As String
+        Dim k As Object
+        Dim xDoc As String
+
+        Try
+            ' Excel is started and the workbook opened only while no instance is held; later calls
+            ' reuse it.
+            If defExportType = "E" And (Excel Is Nothing) Then
+                l = New Microsoft.Office.Interop.Excel.Worksheet
+                Excel = New Microsoft.Office.Interop.Excel.Application
+                Excel = CreateObject("Excel.Application")
+                g = Excel.Workbooks.Open(xlsPath)
+                Excel.Visible = False
+            ElseIf defExportType = "O" Then
+                MARYCD = CreateObject("com.sun.star.ServiceManager")
+                UNIMGR = MARYCD.CreateInstance("com.sun.star.frame.Desktop")
+                xDoc = ConvertToUrl(xlsPath)
+                oDoc = UNIMGR.loadComponentFromURL(xDoc, "_default", 0, dummyArray())
+                oDoc.getCurrentController().getFrame().getContainerWindow().setVisible(False)
+            End If
+            If defExportType = "E" Then
+                Excel.Sheets(shname).Activate()
+                Excel.Visible = False
+            ElseIf defExportType = "O" Then
+                SheetName = oDoc.getSheets().getByName(shname)
+            End If
+            If My.Computer.FileSystem.FileExists(apppath & "\FormValues.xml") Then
+                cmn_xd.XmlResolver = Nothing
+                cmn_xd.Load(apppath & "\FormValues.xml")
+                cmn_nodlst = cmn_xd.SelectNodes("FORM200")
+            End If
+            reader = New StreamReader(iniPath)
+            Dim querystring As String = ""
+            Do
+                ln = reader.ReadLine()
+                If Trim(ln) <> "" Then
+                    If InStr(ln, "<QUERY>") <> 0 Then
+                        querystring = Replace(ln, "<QUERY>", "")
+                    End If
+                    If InStr(ln, "<START>") <> 0 Then
+                        mFrmrow = Replace(ln, "<START>", "")
+                    End If
+                    ' Runs on every non-blank line, so after the loop mTorow equals the start row
+                    ' and stays fixed while mFrmrow advances.
+                    mTorow = mFrmrow
+                End If
+            Loop While Not ln Is Nothing
+            reader.Close()
+            ' Without a <QUERY> line nothing is written or saved.
+            If Trim(querystring) = "" Then Return
+            ' Dates are wrapped in the database's date delimiter.
+            querystring = Replace(querystring, "<<FROMDATE>>", sDateSpliter & Format(dtFrom, dteFormat) & sDateSpliter)
+            querystring = Replace(querystring, "<<TODATE>>", sDateSpliter & Format(dtTo, dteFormat) & sDateSpliter)
+
+            ' Only these product codes filter by company.
+            If PRODUCTCODE = 3 Or PRODUCTCODE = 5 Or PRODUCTCODE = 6 Then
+                querystring = Replace(querystring, "<<COMPID>>", " AND COMPID = '" & iglbCompCode & "'")
+            Else
+                querystring = Replace(querystring, "<<COMPID>>", "")
+            End If
+            stearLine = New StreamReader(iniPath)
+            k = 1
+            Do
+                ln = stearLine.ReadLine()
+                If Trim(ln) <> "" Then
+                    ' A mapping line holds the cell column after "##" and the data field after
+                    ' "$$"; k counts mapping lines from 1, up to 100.
+                    lstArr = Split(ln, "##")
+                    tmpArr = Split(ln, "$$")
+                    If InStr(ln, "##") <> 0 Then
+                        If lstArr(1) = "" Then
+                        Else
+
+                            arra(k) = lstArr(1)
+                        End If
+                        ' "INC" in place of a field name writes a running serial number instead of
+                        ' a column value.
+                        If tmpArr(1) = "" Then
+                        Else
+                            arrb(k) = tmpArr(1)
+                        End If
+                        k = k + 1
+                    End If
+                End If
+            Loop While Not ln Is Nothing
+            stearLine.Close()
+
+            dt = SQLCONN.GetDataTable(querystring, Nothing)
+
+            If dt.Rows.Count <> 0 Then
+                pbMain.Visible = False
+                PgAnneX.Visible = True
+                ' The extra 10 keeps the maximum above every value set in the loop.
+                PgAnneX.Maximum = dt.Rows.Count + 10
+            End If
+            PgAnneX.Maximum = dt.Rows.Count + 10
+            For i = 0 To dt.Rows.Count - 1
+                ' Lets the form repaint and move the progress bar during long exports.
+                My.Application.DoEvents()
+                PgAnneX.Value = i
+                For j = 1 To k - 1
+                    ' Cell address is the column letters plus the current row, e.g. "C" and 12
+                    ' give "C12".
+                    q = arra(j) & mFrmrow
+
+                    If arrb(j) = "INC" Then
+                        ' Serial number from the start row: with start row 5, the record written
+                        ' on row 7 gets 3.
+                        mvalue = mFrmrow - mTorow + 1
+                    Else
+                        mvalue = dt.Rows(i)(arrb(j))
+                    End If
+                    If defExportType = "E" Then
+                        Excel.Range(q).Value = mvalue
+
+                    ElseIf defExportType = "O" Then
+
+                        ' Numbers go in through SetValue so the cell stays numeric; a null field
+                        ' is written as an empty string.
+                        If IsNumeric(mvalue) Then
+                            SheetName.getCellRangeByName(q).SetValue(mvalue)
+                        Else
+                            SheetName.getCellRangeByName(q).setString(IIf(IsDBNull(mvalue), "", mvalue))
+                        End If
+
+                    End If
+                Next
+                ' Each record is written on the next row, and a row is inserted below it so the
+                ' template rows further down are pushed down.
+                mFrmrow = mFrmrow + 1
+                q = "A" & mFrmrow
+
+                If defExportType = "E" Then
+                    ' For Kerala and the sales/purchase invoice form, Excel rows are overwritten
+                    ' in place.
+                    If sState <> "KERALA" And formname.ToLower <> "sales_purchase_invoice.xls" Then
+                        Excel.Range(q).EntireRow.Insert()
+                    End If
+                ElseIf defExportType = "O" Then
+                    SheetName.Rows.insertByIndex(mFrmrow, 1)
+                End If
+            Next
+
+            If defExportType = "E" Then
+                Excel.ActiveWorkbook.Save()
+            ElseIf defExportType = "O" Then
+                oDoc.store()
+                SheetName = Nothing
+            End If
+            pbMain.Visible = True
+            PgAnneX.Visible = False
+
+        Catch ex As Exception
+            If defExportType = "E" Then
+                Excel.Quit()
+            Else
+                oDoc.Close(True)
+            End If
+
+            Try
+                reader.Close()
+                stearLine.Close()
+                reader = Nothing
+            Catch exp As Exception
+            End Try
+            ' After a failure the settings file is removed.
+            If File.Exists(iniPath) = True Then File.Delete(iniPath)
+            ErrorHandler.WriteErrorLog(ex.Message & vbNewLine & formname & " \ " & shname, True, "frmMain", "CommonVatAnnexureNONHQ", False, "")
+        Finally
+        End Try
+    End Sub
+
+End Class
