@@ -940,7 +940,7 @@ Partial Public Class Functions
             VATGroupType = "TOTPURAMT"
             sw.Write("<" & VATGroupType & ">" & Format(sum_tot, "#0.00") & "</" & VATGroupType & ">" & vbNewLine)
             sum_tot = 0
-            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
+            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
             sum_tot = Format(sum_tot, "#0.00")
 
             VATGroupType = "TOTPURRETAMT"
@@ -952,7 +952,7 @@ Partial Public Class Functions
             VATGroupType = "TOTCSTPURAMT"
             sw.Write("<" & VATGroupType & ">" & Format(sum_tot, "#0.00") & "</" & VATGroupType & ">" & vbNewLine)
             sum_tot = 0
-            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTAMT")
+            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
             sum_tot = Format(sum_tot, "#0.00")
 
             VATGroupType = "TOTCSTPURRETAMT"
@@ -964,7 +964,7 @@ Partial Public Class Functions
             VATGroupType = "TOTPURTAXAMT"
             sw.Write("<" & VATGroupType & ">" & Format(sum_tot, "#0.00") & "</" & VATGroupType & ">" & vbNewLine)
             sum_tot = 0
-            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
             sum_tot = Format(sum_tot, "#0.00")
 
             VATGroupType = "TOTPURRETTAXAMT"
@@ -976,7 +976,7 @@ Partial Public Class Functions
             VATGroupType = "TOTCSTPURTAXAMT"
             sw.Write("<" & VATGroupType & ">" & Format(sum_tot, "#0.00") & "</" & VATGroupType & ">" & vbNewLine)
             sum_tot = 0
-            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTTAXAMT")
+            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             sum_tot = Format(sum_tot, "#0.00")
 
             VATGroupType = "TOTCSTPURRETTAXAMT"
@@ -988,7 +988,7 @@ Partial Public Class Functions
             VATGroupType = "TOTPURDISCAMT"
             sw.Write("<" & VATGroupType & ">" & Format(sum_tot, "#0.00") & "</" & VATGroupType & ">" & vbNewLine)
             sum_tot = 0
-            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_DISCAMT")
+            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_DISCAMT")
             sum_tot = Format(sum_tot, "#0.00")
 
             VATGroupType = "TOTPURRETDISCAMT"
@@ -1000,7 +1000,7 @@ Partial Public Class Functions
             VATGroupType = "TOTPURADDTAX"
             sw.Write("<" & VATGroupType & ">" & Format(sum_tot, "#0.00") & "</" & VATGroupType & ">" & vbNewLine)
             sum_tot = 0
-            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_Suramt")
+            sum_tot = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_Suramt")
             sum_tot = Format(sum_tot, "#0.00")
 
             VATGroupType = "TOTPURRETADDTAX"

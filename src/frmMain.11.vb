@@ -68,7 +68,7 @@ Partial Public Class frmMain
             Dim totalsalereturntaxamt_CST As Double
 
             ' In vat_values, VV_TAG 'S' marks sales, 'SRBC' sales returns, 'P' purchases and
-            ' 'PRBC' purchase returns. Local amounts sit in VV_TRANSAMT and VV_TAXAMT, and CST
+            ' 'PRPC' purchase returns. Local amounts sit in VV_TRANSAMT and VV_TAXAMT, and CST
             ' amounts in VV_CSTAMT and VV_CSTTAXAMT.
             totalsaleamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'S'", "VV_TRANSAMT")
             totaltaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'S'", "VV_TAXAMT")
@@ -98,14 +98,14 @@ Partial Public Class frmMain
 
             totalpurchaseamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_TRANSAMT")
             totalpurchasetaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_TAXAMT")
-            totalpurchasereturnamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
-            totalpurchasereturntaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            totalpurchasereturnamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
+            totalpurchasereturntaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
 
 
             totalpurchaseamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTAMT")
             totalpurchasetaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
-            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
-            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
+            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
             strHtml = ("<tr><td>Total Purchase (Local+CST) amount </td>  <td>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST) & " </td> <td>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</td> <td>" & CDbl(totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </td> <td>" & CDbl(totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</td> <td>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </td> <td>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</td> </tr>")
             objWriter.Write(strHtml)
 
@@ -217,8 +217,8 @@ Partial Public Class frmMain
                 totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
                 totalpurchasetaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
 
-                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
-                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRBC'and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
+                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
+                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC'and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
 
                 strHtml = ("<tr><td>Local " & Dt_sales.Rows(i)("TAXPERC") & "% <td>" & totalpurchaseamt_L & " </td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
                 objWriter.Write(strHtml)
@@ -226,47 +226,47 @@ Partial Public Class frmMain
                 totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
                 totalpurchasetaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
 
-                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
-                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
+                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
+                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
                 strHtml = ("<tr><td>CST " & Dt_sales.Rows(i)("TAXPERC") & "% <td>" & totalpurchaseamt_L & " </td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
                 objWriter.Write(strHtml)
 
             Next
             totalpurchaseamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
             totalpurchasetaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
             strHtml = ("<tr><td width=40%  >Other tax local purchase </td> <td> " & totalpurchaseamt_L & "</td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
             objWriter.Write(strHtml)
 
             totalpurchaseamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
             totalpurchasetaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
             strHtml = ("<tr><td width=40%  >Other tax CST purchase </td> <td> " & totalpurchaseamt_L & "</td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td>  </tr>")
             objWriter.Write(strHtml)
 
             totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC = 0", "VV_TRANSAMT")
-            totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =0", "VV_TRANSAMT")
+            totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =0", "VV_TRANSAMT")
             strHtml = ("<tr><td  width=40% >Local excempted purchase </td> <td width=10%> " & totalpurchaseamt_L & "</td> <td width=10%> " & "NIL" & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td width=10%>NIL</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & "NIL" & "</td> </tr>")
             objWriter.Write(strHtml)
             'CST
             totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC = 0", "VV_CSTAMT")
-            totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =0", "VV_CSTAMT")
+            totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =0", "VV_CSTAMT")
             strHtml = ("<tr><td  width=40% >CST excempted purchase </td> <td width=10%> " & totalpurchaseamt_L & "</td> <td width=10%> " & "NIL" & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td width=10%>NIL</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & "NIL" & "</td> </tr>")
             objWriter.Write(strHtml)
 
             totalpurchaseamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_TRANSAMT")
             totalpurchasetaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_TAXAMT")
-            totalpurchasereturnamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
-            totalpurchasereturntaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            totalpurchasereturnamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
+            totalpurchasereturntaxamt_L = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
 
             totalpurchaseamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTAMT")
             totalpurchasetaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
-            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
-            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
+            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
             ' The purchase Total row adds the local and CST sums taken just above. It subtracts
             ' the return amounts and return tax to get the net columns.
             strHtml = ("<tr><th>Total  </th>  <th>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST) & " </th> <th>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</th> <th>" & CDbl(totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </th> <th>" & CDbl(totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</th> <th>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> </tr>")

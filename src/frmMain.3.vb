@@ -355,7 +355,7 @@ Partial Public Class frmMain
         End
     End Sub
 
-    Private Sub cmdVatsummary_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmdVatsummary_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVatsummary.Click
 
         ' The dates are copied into the shared fields before createVatsummary runs.
         dtFrom = dtpFrom.Value

@@ -43,6 +43,7 @@ Partial Class frmMain
         Me.Lblstate = New System.Windows.Forms.Label()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.CmdConsolidate = New Infragistics.Win.Misc.UltraButton()
+        Me.cmdVatsummary = New Infragistics.Win.Misc.UltraButton()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.cmbMonth = New System.Windows.Forms.ComboBox()
         Me.picWebSite = New System.Windows.Forms.PictureBox()
@@ -107,6 +108,7 @@ Partial Class frmMain
         Me.PANEL.Controls.Add(Me.Lblstate)
         Me.PANEL.Controls.Add(Me.Label2)
         Me.PANEL.Controls.Add(Me.CmdConsolidate)
+        Me.PANEL.Controls.Add(Me.cmdVatsummary)
         Me.PANEL.Controls.Add(Me.Label1)
         Me.PANEL.Controls.Add(Me.cmbMonth)
         Me.PANEL.Controls.Add(Me.picWebSite)
@@ -195,6 +197,16 @@ Partial Class frmMain
         Me.CmdConsolidate.Size = New System.Drawing.Size(210, 31)
         Me.CmdConsolidate.TabIndex = 48
         Me.CmdConsolidate.Text = "&Consolidated VAT report"
+        '
+        'cmdVatsummary
+        '
+        Me.cmdVatsummary.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.cmdVatsummary.Font = New System.Drawing.Font("Verdana", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.cmdVatsummary.Location = New System.Drawing.Point(236, 358)
+        Me.cmdVatsummary.Name = "cmdVatsummary"
+        Me.cmdVatsummary.Size = New System.Drawing.Size(106, 31)
+        Me.cmdVatsummary.TabIndex = 50
+        Me.cmdVatsummary.Text = "VAT &Summary"
         '
         'Label1
         '

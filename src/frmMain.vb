@@ -92,6 +92,7 @@ Partial Public Class frmMain
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents toolTip As System.Windows.Forms.ToolTip
     Friend WithEvents CmdConsolidate As Infragistics.Win.Misc.UltraButton
+    Friend WithEvents cmdVatsummary As Infragistics.Win.Misc.UltraButton
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents Lblstate As System.Windows.Forms.Label
     Friend WithEvents Label4 As System.Windows.Forms.Label
