@@ -147,9 +147,8 @@ Partial Public Class frmMain
                 ' The opening and closing marker lines are left out; only the body reaches the
                 ' sheet's INI.
                 If flag = True And InStr(line, "[[" & Sheeticdn) = 0 And InStr(line, "[[\" & Sheeticdn) = 0 Then
-                    ' This is the same file as the ".INI" paths, because Windows paths are
-                    ' case-insensitive.
-                    Dim text As New System.IO.StreamWriter(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".ini", True)
+                    ' The same ".INI" name as the readers and the deletes use.
+                    Dim text As New System.IO.StreamWriter(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", True)
                     text.WriteLine(line)
                     text.Close() ''' Write to File'
                 End If

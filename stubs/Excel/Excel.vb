@@ -167,9 +167,14 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Sheet = sheet
         End Sub
 
+        ''' <summary>Makes this the active and only selected sheet (two selected tabs would open grouped).</summary>
         Public Sub Activate()
             _book.ActiveSheet = Me
-            _book.Book.SetActiveSheet(_book.Book.GetSheetIndex(Sheet))
+            Dim index = _book.Book.GetSheetIndex(Sheet)
+            For i = 0 To _book.Book.NumberOfSheets - 1
+                _book.Book.GetSheetAt(i).IsSelected = (i = index)
+            Next
+            _book.Book.SetActiveSheet(index)
         End Sub
 
         ''' <summary>A cell ("B5", "$B$5") or a block ("B5:B7").</summary>
@@ -263,15 +268,22 @@ Namespace Microsoft.Office.Interop.Excel
                 For r = _r1 To _r2
                     For c = _c1 To _c2
                         If arr Is Nothing Then
-                            _ws.SetValue(r, c, v)
+                            _ws.SetValue(r, c, Typed(v))
                         ElseIf arr.Rank = 2 Then
                             Dim i = arr.GetLowerBound(0) + r - _r1, j = arr.GetLowerBound(1) + c - _c1
-                            If i <= arr.GetUpperBound(0) AndAlso j <= arr.GetUpperBound(1) Then _ws.SetValue(r, c, arr.GetValue(i, j))
+                            If i <= arr.GetUpperBound(0) AndAlso j <= arr.GetUpperBound(1) Then _ws.SetValue(r, c, Typed(arr.GetValue(i, j)))
                         End If
                     Next
                 Next
             End Set
         End Property
+
+        ''' <summary>Text that reads as a number is stored as a number, as Excel does with a value it is given.</summary>
+        Private Shared Function Typed(ByVal v As Object) As Object
+            Dim d As Double
+            If TypeOf v Is String AndAlso Double.TryParse(CStr(v), d) Then Return d
+            Return v
+        End Function
 
         Public ReadOnly Property EntireRow As Range
             Get

@@ -1,0 +1,86 @@
+Imports System.Reflection
+Imports System.Threading
+Imports VATGenerator
+
+''' <summary>
+''' Starts the program's globals as the POS product's command line does, opens the main window,
+''' and answers the message boxes and dialogs that the program shows while a test's action runs.
+''' </summary>
+Public Module Harness
+    Public ReadOnly Server As String = "127.0.0.1," & If(Environment.GetEnvironmentVariable("VATGEN_TDS_PORT"), "14330")
+
+    ''' <summary>The start-up handler's work for: product server database secret company [flags].</summary>
+    Public Sub StartAs(ByVal product As String, ByVal database As String, ByVal company As String, ParamArray flags() As String)
+        Dim args = {product, Server, database, "secret", company}.Concat(flags).ToArray
+        Assert.True(Global.VATGenerator.My.MyApplication.ReadCommandLine(args))
+        setProperties()
+        InitApplicationPrep(PRODUCT_NAME)
+    End Sub
+
+    ''' <summary>Runs SQL on the started database through the program's own connection class.</summary>
+    Public Function Sql(ByVal text As String) As DataTable
+        Return New classConnection(dbname).GetDataTable(text, Nothing)
+    End Function
+
+    ''' <summary>Shows the default frmMain instance (Form1_Load runs), answering what it shows.</summary>
+    Public Function OpenMain(Optional ByVal onDialog As Action(Of Form) = Nothing) As frmMain
+        Dim f = Global.VATGenerator.My.MyProject.Forms.frmMain
+        Answer(Sub() f.Show(), onDialog:=onDialog)
+        Application.DoEvents()
+        Return f
+    End Function
+
+    ''' <summary>Disposes the main window without closing it (its FormClosing ends the process).</summary>
+    Public Sub DisposeMain()
+        Global.VATGenerator.My.MyProject.Forms.frmMain = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Runs the action; every message box shown meanwhile is answered with the result and its
+    ''' text collected; any other modal dialog is handed to onDialog on the UI thread.
+    ''' </summary>
+    Public Function Answer(ByVal action As Action, Optional ByVal result As DialogResult = DialogResult.Yes, Optional ByVal onDialog As Action(Of Form) = Nothing) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim handled As New HashSet(Of Form)
+        Dim done As Boolean
+        Dim watcher As New Thread(
+            Sub()
+                Do Until done
+                    Thread.Sleep(200)
+                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray
+                        If Not f.Modal Or handled.Contains(f) Then Continue For
+                        handled.Add(f)
+                        Dim box = f
+                        If f.GetType.Name = "MessageBoxForm" Then
+                            SyncLock texts
+                                texts.Add(CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
+                            End SyncLock
+                            f.BeginInvoke(Sub() box.DialogResult = result)
+                        ElseIf onDialog IsNot Nothing Then
+                            f.BeginInvoke(Sub() onDialog(box))
+                        End If
+                    Next
+                Loop
+            End Sub) With {.IsBackground = True}
+        watcher.Start()
+        Try
+            action()
+        Finally
+            done = True
+            watcher.Join()
+        End Try
+        Return texts
+    End Function
+
+    ''' <summary>Picks the month in the main window's month combo (this financial year's).</summary>
+    Public Sub PickMonth(ByVal f As frmMain, ByVal month As String)
+        f.cmbMonth.SelectedIndex = f.cmbMonth.Items.IndexOf(month)
+    End Sub
+
+    ''' <summary>Ticks the grid rows whose form names are given.</summary>
+    Public Sub Tick(ByVal f As frmMain, ParamArray forms() As String)
+        For Each row In f.DtGrid.Rows
+            row.Cells("Select").Value = forms.Contains(CStr(row.Cells("FormName").Value))
+        Next
+    End Sub
+End Module
