@@ -71,7 +71,9 @@ Public Class VatSettings
                 Cmbstate.Enabled = False
             End If
             frmMain.LoadState()
-            ' After Dispose this instance cannot be shown again.
+            ' After Dispose this instance cannot be shown again. Closing first ends the modal loop, so
+            ' the owner is enabled again (Mono leaves it disabled when a dialog is only disposed).
+            Me.Close()
             Me.Dispose()
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "VatSettings", "cmdset_Click", False, "")

@@ -14,7 +14,9 @@ Public Class frmVatSummary
     End Sub
 
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
-        ' Dispose closes the form and releases it, so this instance cannot be shown again.
+        ' Dispose releases the form, so this instance cannot be shown again. Closing first ends the
+        ' modal loop, so the owner is enabled again (Mono leaves it disabled when a dialog is only disposed).
+        Me.Close()
         Me.Dispose()
     End Sub
 

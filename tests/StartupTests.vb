@@ -49,6 +49,7 @@ Public Class StartupTests
                          End Sub)
         Assert.Equal("TAMILNADU|INDIA", String.Join("|", Sql("select VF_FORM_NAME, VF_COUNTRY from vat_forms").Rows(0).ItemArray))
         Assert.Equal(" TAMILNADU ", f.Lblstate.Text)
+        Assert.True(f.Enabled)
         Dim names = f.DtGrid.Rows.Select(Function(r) CStr(r.Cells("FormName").Value)).ToList
         Assert.Equal(Directory.GetFiles(Path.Combine(apppath, "Forms", "TAMILNADU"), "*.xls").Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n), names.OrderBy(Function(n) n))
         Assert.Empty(Sql("select * from VAT_VALUES").Rows)
