@@ -81,7 +81,7 @@ Partial Public Class Functions
             If is_hq = True Then
                 strFileName = "HQ\" & Format(dtpFrom, "ddMMMyyyy") & "_" & Format(dtpTo, "ddMMMyyyy")
             Else
-                strFileName = Format(dtpFrom, "ddMMMyyyy") & "_" & Format(dtpTo, "ddMMMyyyy") & "_compid_" & iglbCompCode
+                strFileName = Format(dtpFrom, "ddMMMyyyy") & "_" & Format(dtpTo, "ddMMMyyyy") & "_Compid_" & iglbCompCode
             End If
 
             ' The folder must already exist, because StreamWriter does not create directories. A

@@ -101,11 +101,11 @@ Partial Public Class Functions
         Try
             If is_hq = True Then
                 ' The folder is named from both dates as ddMMMyyyy_ddMMMyyyy. HQ exports go under
-                ' "HQ\". Other exports get a "_compid_<code>" suffix so each company has its own
+                ' "HQ\". Other exports get a "_Compid_<code>" suffix so each company has its own
                 ' folder.
                 str_fold = "HQ\" & Format(dtpFrom, "ddMMMyyyy") & "_" & Format(dtpTo, "ddMMMyyyy")
             Else
-                str_fold = Format(dtpFrom, "ddMMMyyyy") & "_" & Format(dtpTo, "ddMMMyyyy") & "_compid_" & iglbCompCode
+                str_fold = Format(dtpFrom, "ddMMMyyyy") & "_" & Format(dtpTo, "ddMMMyyyy") & "_Compid_" & iglbCompCode
             End If
 
 

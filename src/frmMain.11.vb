@@ -77,8 +77,8 @@ Partial Public Class frmMain
 
             totalsaleamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'S'", "VV_CSTAMT")
             totaltaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'S'", "VV_CSTTAXAMT")
-            totalsalereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_TRANSAMT")
-            totalsalereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_TAXAMT")
+            totalsalereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_CSTAMT")
+            totalsalereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_CSTTAXAMT")
 
             ' Total amt is sales minus returns. For example, local 1000 plus CST 200 with returns
             ' of 100 gives 1100. The Doubles are joined as plain text, so they print with the
@@ -104,8 +104,8 @@ Partial Public Class frmMain
 
             totalpurchaseamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTAMT")
             totalpurchasetaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
-            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
-            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
+            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
+            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             strHtml = ("<tr><td>Total Purchase (Local+CST) amount </td>  <td>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST) & " </td> <td>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</td> <td>" & CDbl(totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </td> <td>" & CDbl(totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</td> <td>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </td> <td>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</td> </tr>")
             objWriter.Write(strHtml)
 
@@ -193,8 +193,8 @@ Partial Public Class frmMain
 
             totalsaleamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'S'", "VV_CSTAMT")
             totaltaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'S'", "VV_CSTTAXAMT")
-            totalsalereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_TRANSAMT")
-            totalsalereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_TAXAMT")
+            totalsalereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_CSTAMT")
+            totalsalereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_CSTTAXAMT")
 
             strHtml = ("<tr><th>Total  </th>  <th align='right'>" & Format(CDbl(totalsaleamt_L + totalsaleamt_CST), "0.00") & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST) & "</td> <th>" & CDbl(totalsalereturnamt_L + totalsalereturnamt_CST) & " </th> <th>" & CDbl(totalsalereturntaxamt_L + totalsalereturntaxamt_CST) & "</th> <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalsalereturnamt_L + totalsalereturnamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST)) & "</th> </tr>")
             objWriter.Write(strHtml)
@@ -265,8 +265,8 @@ Partial Public Class frmMain
 
             totalpurchaseamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTAMT")
             totalpurchasetaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
-            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
-            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
+            totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
+            totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             ' The purchase Total row adds the local and CST sums taken just above. It subtracts
             ' the return amounts and return tax to get the net columns.
             strHtml = ("<tr><th>Total  </th>  <th>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST) & " </th> <th>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</th> <th>" & CDbl(totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </th> <th>" & CDbl(totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</th> <th>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> </tr>")

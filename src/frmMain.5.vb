@@ -132,9 +132,9 @@ Partial Public Class frmMain
                                 End If
                             Else
                                 ' Consolidated e-filing looks up its folder by sheet ID, not
-                                ' strFormName, and writes to onlyPath\<id>.XLS instead of xlsPth.
+                                ' strFormName, and writes to onlyPath\<id>.xls instead of xlsPth.
                                 If System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & Sheeticdn) Then
-                                    consolidatedEFilling(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & Sheeticdn & "\", onlyPath & "\" & Sheeticdn & ".XLS", apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", Sheeticdn, ExpType)
+                                    consolidatedEFilling(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & Sheeticdn & "\", onlyPath & "\" & Sheeticdn, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", Sheeticdn, ExpType)
                                 End If
 
                                 If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then

@@ -39,7 +39,7 @@ Partial Public Class frmMain
                 Excel = CreateObject("Excel.Application")
                 i = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
-            ElseIf defExportType = "O" And oDesktop <> Nothing Then
+            ElseIf defExportType = "O" And oDesktop Is Nothing Then
                 oDesktop = CreateObject("com.sun.star.ServiceManager")
                 document = oDesktop.CreateInstance("com.sun.star.frame.Desktop")
                 Ans = ConvertToUrl(xlsPath)

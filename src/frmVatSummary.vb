@@ -21,12 +21,21 @@ Public Class frmVatSummary
     End Sub
 
     Private Sub cmdPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPrint.Click
-        ' Printing and preview use the page already loaded in the browser.
-        Me.WebBrowser1.ShowPrintDialog()
+        ' Printing and preview use the page already loaded in the browser. Mono's browser has
+        ' neither dialog and throws, which is logged like a failed load.
+        Try
+            Me.WebBrowser1.ShowPrintDialog()
+        Catch ex As Exception
+            WriteErrorLog(ex.Message, True, "frmVatSummary", "cmdPrint_Click", False, "")
+        End Try
     End Sub
 
     Private Sub cmdprintpreview_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdprintpreview.Click
-        Me.WebBrowser1.ShowPrintPreviewDialog()
+        Try
+            Me.WebBrowser1.ShowPrintPreviewDialog()
+        Catch ex As Exception
+            WriteErrorLog(ex.Message, True, "frmVatSummary", "cmdprintpreview_Click", False, "")
+        End Try
     End Sub
 
     Private Sub Panel1_Paint(sender As Object, e As PaintEventArgs) Handles Panel1.Paint

@@ -83,4 +83,11 @@ Public Module Harness
             row.Cells("Select").Value = forms.Contains(CStr(row.Cells("FormName").Value))
         Next
     End Sub
+
+    ''' <summary>Picks Custom Date in the month combo and sets the period.</summary>
+    Public Sub SetPeriod(ByVal f As frmMain, ByVal from As Date, ByVal [to] As Date)
+        f.cmbMonth.SelectedIndex = 0
+        f.dtpFrom.Value = from
+        f.dtpTo.Value = [to]
+    End Sub
 End Module

@@ -3,6 +3,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Interop.Excel
+Imports NPOI.SS.Util
 
 Namespace com.sun.star
 
@@ -83,8 +84,9 @@ Namespace com.sun.star
             _ws = ws
         End Sub
 
+        ''' <summary>A cell by its address ("B9"); the program names single cells only.</summary>
         Public Function getCellRangeByName(ByVal name As String) As Cell
-            Return New Cell(_ws.Range(name))
+            Return New Cell(_ws, CellRangeAddress.ValueOf(name.Replace("$", "")))
         End Function
 
         Public ReadOnly Property Rows As TableRows
@@ -95,19 +97,22 @@ Namespace com.sun.star
     End Class
 
     Public Class Cell
-        Private ReadOnly _range As Range
+        Private ReadOnly _ws As Worksheet
+        Private ReadOnly _at As CellRangeAddress
 
-        Friend Sub New(ByVal range As Range)
-            _range = range
+        Friend Sub New(ByVal ws As Worksheet, ByVal at As CellRangeAddress)
+            _ws = ws
+            _at = at
         End Sub
 
         ''' <summary>A number; text such as "12.5" is converted, as the UNO bridge does for a double argument.</summary>
         Public Sub setValue(ByVal value As Object)
-            _range.Value = CDbl(value)
+            _ws.SetValue(_at.FirstRow, _at.FirstColumn, CDbl(value))
         End Sub
 
+        ''' <summary>Text, kept as text even when it reads as a number (unlike Excel's Range.Value).</summary>
         Public Sub setString(ByVal text As Object)
-            _range.Value = CStr(text)
+            _ws.SetValue(_at.FirstRow, _at.FirstColumn, CStr(text))
         End Sub
     End Class
 

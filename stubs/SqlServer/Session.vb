@@ -18,6 +18,8 @@ Public Class Session
     Private pg As NpgsqlConnection
     Private loginDb As String = "master"
     Private currentDb As String = "master"
+    ' Parameters of the sp_executesql statement being run ($1, $2, ... in its statements).
+    Private bind As List(Of NpgsqlParameter)
 
     Public Sub New(c As TcpClient)
         client = c
@@ -208,8 +210,19 @@ Public Class Session
             Case "bulk"
                 w.Done(&HFD, &H11, &HC3, BulkInsert(st))
             Case Else
+                Dim drop = Regex.Match(st.Sql, "^\s*DROP\s+(VIEW|TABLE)\s+(.+?)\s+CASCADE\s*$", RegexOptions.IgnoreCase)
+                If drop.Success Then Scalar("SELECT public.tds_mark_dependants($1)", drop.Groups(2).Value)
+                ' SELECT ... INTO from a UNION ALL of whole tables: tables without rows are left out, since an empty sheet's import
+                ' (AP_Pur_imp) has text columns that PG cannot unite with float ones, where SQL Server converts them.
+                Dim union = Regex.Match(st.Sql, "^\s*CREATE\s+TABLE\s+\S+\s+AS\s+SELECT\s+\*\s+FROM\s+\(((?:\s*(?:UNION\s+ALL\s+)?SELECT\s+\*\s+FROM\s+[^\s()]+)+)\s*\)", RegexOptions.IgnoreCase)
+                If union.Success Then
+                    Dim tables = Regex.Matches(union.Groups(1).Value, "FROM\s+(\S+)", RegexOptions.IgnoreCase).Select(Function(t) t.Groups(1).Value).ToList()
+                    Dim kept = tables.Where(Function(t) CBool(Scalar("SELECT EXISTS (SELECT 1 FROM " & t & ")"))).DefaultIfEmpty(tables(0))
+                    st.Sql = st.Sql.Substring(0, union.Groups(1).Index) & " " & String.Join(" UNION ALL ", kept.Select(Function(t) "SELECT * FROM " & t)) & st.Sql.Substring(union.Groups(1).Index + union.Groups(1).Length)
+                End If
                 Using cmd As New NpgsqlCommand(st.Sql, pg)
                     cmd.CommandTimeout = 0
+                    If bind IsNot Nothing Then cmd.Parameters.AddRange(bind.Select(Function(b) b.Clone()).ToArray())
                     Using r = cmd.ExecuteReader()
                         If r.FieldCount > 0 AndAlso Not (r.FieldCount = 1 AndAlso r.GetDataTypeName(0) = "void") Then
                             Dim rs = ResultSet.Read(r)
@@ -227,9 +240,23 @@ Public Class Session
                         End If
                     End Using
                 End Using
-                If Regex.IsMatch(st.Original, "^\s*(CREATE|ALTER|SELECT\s.*\sINTO\s)", RegexOptions.IgnoreCase Or RegexOptions.Singleline) Then RecordSpellings(st.Original)
+                Dim view = Regex.Match(st.Sql, "^\s*CREATE\s+VIEW\s+(\S+)\s", RegexOptions.IgnoreCase)
+                If view.Success Then Scalar("SELECT public.tds_remember_view($1, $2)", view.Groups(1).Value, st.Sql)
+                If Regex.IsMatch(st.Original, "^\s*(CREATE|ALTER|EXEC|SELECT\s.*\sINTO\s)", RegexOptions.IgnoreCase Or RegexOptions.Singleline) Then
+                    RecordSpellings(st.Original)
+                    Scalar("SELECT public.tds_recreate_pending()")
+                End If
         End Select
     End Sub
+
+    Private Function Scalar(sql As String, ParamArray args As String()) As Object
+        Using cmd As New NpgsqlCommand(sql, pg)
+            For Each a In args
+                cmd.Parameters.AddWithValue(a)
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
 
     Private Function ColumnType(table As String, column As String) As String
         Dim parts = table.Split("."c)
@@ -285,7 +312,8 @@ Public Class Session
                     Dim len = msg(p) : p += 1
                     If len > 0 Then
                         Select Case type
-                            Case &H26 : value = If(len = 8, BitConverter.ToInt64(msg, p), If(len = 4, BitConverter.ToInt32(msg, p), If(len = 2, CInt(BitConverter.ToInt16(msg, p)), CInt(msg(p)))))
+                            Case &H26
+                                If len = 8 Then value = BitConverter.ToInt64(msg, p) Else If len = 4 Then value = BitConverter.ToInt32(msg, p) Else value = CInt(If(len = 2, BitConverter.ToInt16(msg, p), msg(p)))
                             Case &H68 : value = msg(p) <> 0
                             Case &H6D : value = If(len = 8, BitConverter.ToDouble(msg, p), CDbl(BitConverter.ToSingle(msg, p)))
                             Case &H6F : value = New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(msg, p)).AddMilliseconds(BitConverter.ToUInt32(msg, p + 4) / 0.3)
@@ -305,6 +333,10 @@ Public Class Session
             End Select
             params.Add((pname, output, value, isText))
         End While
+        If proc = "#10" OrElse proc.ToLowerInvariant() = "sp_executesql" Then
+            ExecuteSql(params, w)
+            Return
+        End If
         Dim final = 0
         Try
             Dim fn = Regex.Replace(proc, "^(\[?dbo\]?\.)", "", RegexOptions.IgnoreCase).Replace("[", "").Replace("]", "").ToLowerInvariant()
@@ -332,6 +364,41 @@ Public Class Session
             WriteError(w, ex)
             final = 2
         End Try
+        w.Done(&HFE, final, &HE0, 0)
+        tds.WriteMessage(4, w.ToArray())
+    End Sub
+
+    ' sp_executesql (parameterised commands): statement, declarations, then the values by name. The statement runs as
+    ' a batch whose @names become PG parameters.
+    Private Sub ExecuteSql(params As List(Of (Name As String, Output As Boolean, Value As Object, IsText As Boolean)), w As TokenWriter)
+        Dim order As New List(Of String)
+        Dim text = Regex.Replace(CStr(params(0).Value), "'(?:[^']|'')*'|(@\w+)",
+            Function(m)
+                If Not m.Groups(1).Success Then Return m.Value
+                Dim n = m.Value.ToLowerInvariant()
+                If Not order.Contains(n) Then order.Add(n)
+                Return "$" & (order.IndexOf(n) + 1)
+            End Function)
+        bind = order.Select(Function(n)
+                                Dim x = params.Skip(2).First(Function(q) q.Name.ToLowerInvariant() = n)
+                                Dim prm As New NpgsqlParameter With {.Value = If(x.Value, DBNull.Value)}
+                                If x.IsText Then prm.NpgsqlDbType = NpgsqlDbType.Text
+                                Return prm
+                            End Function).ToList()
+        Dim final = 0
+        Try
+            Dim tr As New Translator With {.ColumnType = AddressOf ColumnType}
+            For Each st In tr.Translate(text)
+                Run(st, w, QuerySpellings(text))
+            Next
+        Catch ex As Exception
+            Console.Error.WriteLine("sp_executesql: " & text)
+            WriteError(w, ex)
+            final = 2
+        Finally
+            bind = Nothing
+        End Try
+        w.B(&H79) : w.U32(0)
         w.Done(&HFE, final, &HE0, 0)
         tds.WriteMessage(4, w.ToArray())
     End Sub

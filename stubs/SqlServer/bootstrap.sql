@@ -34,6 +34,8 @@ $$;
 -- isnull: type of the first argument, also for text/number mixes.
 CREATE OR REPLACE FUNCTION public.isnull(a anycompatible, b anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS $$ SELECT coalesce(a, b) $$;
 CREATE OR REPLACE FUNCTION public.isnull(a citext, b int4) RETURNS citext LANGUAGE sql IMMUTABLE AS $$ SELECT coalesce(a, b::text::citext) $$;
+-- A '' literal picks this one, not (citext, int4).
+CREATE OR REPLACE FUNCTION public.isnull(a citext, b citext) RETURNS citext LANGUAGE sql IMMUTABLE AS $$ SELECT coalesce(a, b) $$;
 CREATE OR REPLACE FUNCTION public.isnull(a text, b int4) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT coalesce(a, b::text) $$;
 CREATE OR REPLACE FUNCTION public.isnull(a int4, b text) RETURNS int4 LANGUAGE sql IMMUTABLE AS $$ SELECT coalesce(a, nullif(b, '')::int4, 0) $$;
 
@@ -102,3 +104,52 @@ CREATE OPERATOR public.<> (LEFTARG = boolean, RIGHTARG = int4, FUNCTION = public
 CREATE TABLE IF NOT EXISTS public.tds_names (lname text PRIMARY KEY, name text NOT NULL);
 -- Definitions of views created through the listener, to re-create dependants after DROP ... CASCADE.
 CREATE TABLE IF NOT EXISTS public.tds_views (sch text, name text, sql text, pending boolean NOT NULL DEFAULT false, PRIMARY KEY (sch, name));
+
+-- SQL Server lets a view be dropped while other views use it; here DROP ... CASCADE drops them too,
+-- so the listener marks them first and re-creates them from tds_views once their sources exist again.
+CREATE OR REPLACE FUNCTION public.tds_mark_dependants(obj text) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE
+    target oid := to_regclass(obj);
+BEGIN
+    IF target IS NULL THEN RETURN; END IF;
+    UPDATE public.tds_views v SET pending = true
+      FROM (WITH RECURSIVE d(id) AS (
+                SELECT r.ev_class FROM pg_depend dp JOIN pg_rewrite r ON r.oid = dp.objid
+                 WHERE dp.refobjid = target AND r.ev_class <> target
+                UNION
+                SELECT r.ev_class FROM pg_depend dp JOIN pg_rewrite r ON r.oid = dp.objid JOIN d ON dp.refobjid = d.id
+                 WHERE r.ev_class <> d.id)
+            SELECT n.nspname, c.relname FROM d JOIN pg_class c ON c.oid = d.id JOIN pg_namespace n ON n.oid = c.relnamespace) x
+     WHERE v.sch = x.nspname AND v.name = x.relname;
+END $$;
+
+CREATE OR REPLACE FUNCTION public.tds_remember_view(obj text, def text) RETURNS void LANGUAGE sql AS $$
+    INSERT INTO public.tds_views (sch, name, sql, pending)
+    SELECT n.nspname, c.relname, def, false FROM pg_class c JOIN pg_namespace n ON n.oid = c.relnamespace
+     WHERE c.oid = to_regclass(obj)
+    ON CONFLICT (sch, name) DO UPDATE SET sql = excluded.sql, pending = false
+$$;
+
+CREATE OR REPLACE FUNCTION public.tds_recreate_pending() RETURNS int LANGUAGE plpgsql AS $$
+DECLARE
+    v record;
+    done int := 0;
+    progress boolean := true;
+BEGIN
+    WHILE progress LOOP
+        progress := false;
+        FOR v IN SELECT * FROM public.tds_views WHERE pending AND sch = current_schema() LOOP
+            BEGIN
+                IF to_regclass(quote_ident(v.sch) || '.' || quote_ident(v.name)) IS NULL THEN
+                    EXECUTE v.sql;
+                END IF;
+                UPDATE public.tds_views SET pending = false WHERE sch = v.sch AND name = v.name;
+                progress := true;
+                done := done + 1;
+            EXCEPTION WHEN others THEN
+                NULL;
+            END;
+        END LOOP;
+    END LOOP;
+    RETURN done;
+END $$;

@@ -1,0 +1,103 @@
+Imports System.Xml
+Imports VATGenerator
+Imports XL = Microsoft.Office.Interop.Excel
+
+Public Class GenerateTests
+    Implements IDisposable
+
+    Private ReadOnly Folder As String = Path.Combine(apppath, "Monthly_vat", "01Apr2024_30Apr2024_Compid_1")
+    Private ReadOnly MayFolder As String = Path.Combine(apppath, "Monthly_vat", "01May2024_31May2024_Compid_1")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DisposeMain()
+    End Sub
+
+    ''' <summary>Starts as the seed's RPOS6 company 1 in TAMILNADU for the month, with only the given forms ticked.</summary>
+    Private Function OpenMonth(ByVal month As Integer, ParamArray forms() As String) As frmMain
+        StartAs("RPOS6", "rpos6db", "1")
+        Sql("delete from vat_forms")
+        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('TAMILNADU', 'INDIA')")
+        For Each d In {Folder, MayFolder}
+            If Directory.Exists(d) Then Directory.Delete(d, True)
+        Next
+        Dim f = OpenMain()
+        SetPeriod(f, New Date(2024, month, 1), New Date(2024, month, Date.DaysInMonth(2024, month)))
+        Tick(f, forms)
+        Return f
+    End Function
+
+    ''' <summary>Waits for explorer.exe (stubs/bin, first on PATH) to log that it opened the folder.</summary>
+    Private Sub AssertExplorerOpened(ByVal dir As String, ByVal since As Date)
+        Dim log = Path.Combine(Environment.GetEnvironmentVariable("PATH").Split(":"c).First(Function(p) File.Exists(Path.Combine(p, "explorer.exe"))), "explorer.log")
+        Dim opened = Function() File.Exists(log) AndAlso File.ReadAllLines(log).Any(Function(l) l.StartsWith("explorer.exe " & dir.Replace("\", "/") & " (") AndAlso Date.Parse(l.Substring(l.LastIndexOf("(") + 1).TrimEnd(")"c)) >= since.AddSeconds(-1))
+        For i = 1 To 50
+            If opened() Then Return
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(opened(), "explorer.exe not called on " & dir)
+    End Sub
+
+    ''' <summary>Cell values of one sheet of a workbook, read through the Excel stand-in.</summary>
+    Private Function Cells(ByVal file As String, ByVal sheet As String, ParamArray addresses() As String) As String()
+        Dim x As New XL.Application
+        x.Workbooks.Open(file)
+        x.Sheets(sheet).Activate()
+        Dim values = addresses.Select(Function(a) CStr(x.Range(a).Value & "")).ToArray
+        x.Quit()
+        Return values
+    End Function
+
+    <Fact>
+    Public Sub GenerateFillsTheMonthsFormsAnnexureAndEfiling()
+        Dim f = OpenMonth(4, "FORM_I.xls")
+        Sql("update qryvatsalutra2 set cust_name = 'A&B Stores' where bill_no = 'S10408'")
+        Dim started = Now
+        Dim texts = Answer(Sub() f.cmdExport.PerformClick())
+        Assert.Equal(3, texts.Count)
+        Assert.Contains("special characters", texts(0))
+        Assert.StartsWith("Successfully Exported!", texts(2))
+        Assert.Equal("AB Stores", Sql("select cust_name from qryvatsalutra2 where bill_no = 'S10408'").Rows(0)(0))
+        Assert.True(f.cmdExport.Enabled And f.cmdClose.Enabled And f.cmdVatSettings.Enabled)
+
+        Dim xml As New XmlDocument
+        xml.Load(Path.Combine(apppath, "FormValues.xml"))
+        Dim v = Function(n As String) xml.DocumentElement(n).InnerText
+        Assert.Equal({"4300.00", "215.00", "2400.00", "120.00", "6000.00", "870.00", "3000.00", "435.00", "200.00", "29.00", "400.00", "58.00", "550.00", "44.00"},
+                     {v("D5PURAMT"), v("D5PURTAX"), v("D5SLSAMT"), v("D5SLSTAX"), v("D14.5PURAMT"), v("D14.5PURTAX"), v("D14.5SLSAMT"), v("D14.5SLSTAX"),
+                      v("D14.5PURRETAMT"), v("D14.5PURRETTAX"), v("D14.5SLSRETAMT"), v("D14.5SLSRETTAX"), v("TOTPURRETAMT"), v("TOTPURRETTAXAMT")})
+
+        ' The filled form: the period's figures per rate, the purchase return and the computed formula.
+        Assert.Equal({"29123456789", "Sri Lakshmi Medicals", "4300", "215", "2400", "120", "6000", "870", "3000", "435", "600", "500", "300", "-530"},
+                     Cells(Path.Combine(Folder, "FORM_I.xls"), "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14"))
+        ' The annexure: the seven sales of April that are not cancelled, from row 5.
+        Assert.Equal({"1", "S10401", "1050", "50", "7", "S10408", "1145", "145", ""},
+                     Cells(Path.Combine(Folder, "FORM_I.xls"), "ANNEX", "A5", "B5", "D5", "E5", "A11", "B11", "D11", "E11", "B12"))
+        ' The e-filing export: header row and the same seven sales.
+        Assert.Equal({"serial_no", "BillNo", "1", "S10401", "7", "S10408", ""},
+                     Cells(Path.Combine(Folder, "TNSALES.xls"), "Sales", "A1", "B1", "A2", "B2", "A8", "B8", "B9"))
+        AssertExplorerOpened(Folder, started)
+    End Sub
+
+    <Fact>
+    Public Sub NothingTickedFillsNothingAndAnOpenOfficeTemplateIsRefused()
+        ' May 2024 has no special characters, so the validation asks nothing.
+        Dim f = OpenMonth(5)
+        Assert.Empty(Answer(Sub() f.cmdExport.PerformClick()))
+        Assert.False(Directory.Exists(MayFolder))
+
+        ' FORM_OO's section needs OpenOffice Calc (~~O) while Excel is installed: refused, and its copy deleted.
+        Tick(f, "FORM_OO.xls")
+        Dim texts = Answer(Sub() f.cmdExport.PerformClick())
+        Assert.StartsWith("Access Denied!", texts(0))
+        Assert.Contains("Open office", texts(0))
+        Assert.False(File.Exists(Path.Combine(MayFolder, "FORM_OO.xls")))
+    End Sub
+
+    <Fact>
+    Public Sub VatPictureOpensTheOutputFolder()
+        Dim f = OpenMonth(4)
+        Dim started = Now
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f.picVat, {EventArgs.Empty})
+        AssertExplorerOpened(sDefPath, started)
+    End Sub
+End Class
