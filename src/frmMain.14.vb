@@ -180,11 +180,11 @@ getannexture:
                 SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='SUCCESS',HVDD_File_Path='" & Replace(strzipfile, "'", "''") & "' WHERE HVDD_FROM_DT='" & Format(dtpFrom.Value, "dd-MMM-yyyy") & "' and HVDD_TO_DT='" & Format(dtpTo.Value, "dd-MMM-yyyy") & "' and HVDD_VATAREA_ID=" & vatareacode & " and HVDD_GROUP_ID=" & groupcode & "", True, Nothing, 30000)
                 SQLCONN.ExecuteQry("delete from hq_vat_download_dtl where HVDD_DOWNLOAD_STATUS='Inprogress'", True, Nothing, 30000)
                 SQLCONN.GetDataTable("insert into vat_register (taxperc) select distinct taxpercentage from QryTaxRates", Nothing)
-                label_visible()
                 Me.Cursor = Cursors.Arrow
                 pnldownload.Visible = False
                 pnlhqlogin.Visible = False
                 LoadState()
+                label_visible()
                 PANEL.Visible = True
                 Me.Refresh()
                 Exit Sub
