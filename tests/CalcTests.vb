@@ -16,8 +16,7 @@ Public Class CalcTests
 
     Private Shared Function OpenMay() As frmMain
         StartAs("RPOS6", "rpos6db", "1")
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms (vf_form_name, vf_country) values ('TAMILNADU', 'INDIA')")
+        UseState("TAMILNADU")
         Dim f = OpenMain()
         f.cmbMonth.SelectedIndex = 0
         f.dtpFrom.Value = #5/1/2024#

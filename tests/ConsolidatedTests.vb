@@ -10,8 +10,7 @@ Public Class ConsolidatedTests
     ''' <summary>Starts the program for the company (TAMILNADU forms) with the month from and FORM_I ticked.</summary>
     Private Function Open(ByVal company As String, ByVal from As Date, ParamArray flags() As String) As frmMain
         StartAs("RPOS6", "rpos6db", company, flags)
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('TAMILNADU', 'INDIA')")
+        UseState("TAMILNADU")
         Dim f = OpenMain()
         SetPeriod(f, from, from.AddMonths(1).AddDays(-1))
         Tick(f, "FORM_I.xls")

@@ -1,6 +1,5 @@
 Imports System.Xml
 Imports VATGenerator
-Imports XL = Microsoft.Office.Interop.Excel
 
 Public Class GenerateTests
     Implements IDisposable
@@ -15,8 +14,7 @@ Public Class GenerateTests
     ''' <summary>Starts as the seed's RPOS6 company 1 in TAMILNADU for the month, with only the given forms ticked.</summary>
     Private Function OpenMonth(ByVal month As Integer, ParamArray forms() As String) As frmMain
         StartAs("RPOS6", "rpos6db", "1")
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('TAMILNADU', 'INDIA')")
+        UseState("TAMILNADU")
         For Each d In {Folder, MayFolder}
             If Directory.Exists(d) Then Directory.Delete(d, True)
         Next
@@ -38,15 +36,6 @@ Public Class GenerateTests
     End Sub
 
     ''' <summary>Cell values of one sheet of a workbook, read through the Excel stand-in.</summary>
-    Private Function Cells(ByVal file As String, ByVal sheet As String, ParamArray addresses() As String) As String()
-        Dim x As New XL.Application
-        x.Workbooks.Open(file)
-        x.Sheets(sheet).Activate()
-        Dim values = addresses.Select(Function(a) CStr(x.Range(a).Value & "")).ToArray
-        x.Quit()
-        Return values
-    End Function
-
     <Fact>
     Public Sub GenerateFillsTheMonthsFormsAnnexureAndEfiling()
         Dim f = OpenMonth(4, "FORM_I.xls")

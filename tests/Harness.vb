@@ -72,10 +72,21 @@ Public Module Harness
         Return texts
     End Function
 
-    ''' <summary>Picks the month in the main window's month combo (this financial year's).</summary>
-    Public Sub PickMonth(ByVal f As frmMain, ByVal month As String)
-        f.cmbMonth.SelectedIndex = f.cmbMonth.Items.IndexOf(month)
+    ''' <summary>Sets the state as the Setup dialog stores it.</summary>
+    Public Sub UseState(ByVal state As String)
+        Sql("delete from vat_forms")
+        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('" & state & "', 'INDIA')")
     End Sub
+
+    ''' <summary>The cells' values of a sheet of a written workbook, as text.</summary>
+    Public Function Cells(ByVal file As String, ByVal sheet As String, ParamArray addresses() As String) As String()
+        Dim x As New Microsoft.Office.Interop.Excel.Application
+        x.Workbooks.Open(file)
+        x.Sheets(sheet).Activate()
+        Dim values = addresses.Select(Function(a) CStr(x.Range(a).Value & "")).ToArray
+        x.Quit()
+        Return values
+    End Function
 
     ''' <summary>Ticks the grid rows whose form names are given.</summary>
     Public Sub Tick(ByVal f As frmMain, ParamArray forms() As String)

@@ -1,5 +1,4 @@
 Imports VATGenerator
-Imports XL = Microsoft.Office.Interop.Excel
 
 ''' <summary>Head office: needs the HQ stand-in (stubs/HQ/start.sh) on the port of NetTrade's ftp_settings.</summary>
 Public Class HqTests
@@ -80,16 +79,10 @@ Public Class HqTests
         Tick(f, "FORM_I.xls")
         Dim texts = Answer(Sub() f.cmdExport.PerformClick())
         Assert.StartsWith("Successfully Exported!", texts.Last)
-        Dim x As New XL.Application
-        x.Workbooks.Open(Path.Combine(folder, "FORM_I.xls"))
-        Dim cells = Function(sheet As String, addresses As String()) As String
-                        x.Sheets(sheet).Activate()
-                        Return String.Join("|", addresses.Select(Function(a) CStr(x.Range(a).Value)))
-                    End Function
+        Dim book = Path.Combine(folder, "FORM_I.xls")
         Assert.Equal("33123456789|HQ TEST OUTLET|2000|100|3000|150|1500|217.5|3000|435|800|1000|300|267.5",
-                     cells("RETURN", {"C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14"}))
-        Assert.Equal("1|S001|1000|0|5|S005|2290|290|", cells("ANNEX", {"A5", "B5", "D5", "E5", "A9", "B9", "D9", "E9", "B10"}))
-        x.Quit()
+                     String.Join("|", Cells(book, "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14")))
+        Assert.Equal("1|S001|1000|0|5|S005|2290|290|", String.Join("|", Cells(book, "ANNEX", "A5", "B5", "D5", "E5", "A9", "B9", "D9", "E9", "B10")))
 
         ' A second start for the same period asks; No keeps the imported rows (one taken away here stays away).
         Sql("delete from QryVATSalesDtl where BillNo = 'S006'")

@@ -10,8 +10,7 @@ Public Class KarnatakaTests
     ''' <summary>Sets the state as the Setup dialog does, ticks the forms and presses Generate; returns the folder and the messages.</summary>
     Private Function Generate(ByVal state As String, ByVal from As Date, ByVal [to] As Date, ByRef texts As List(Of String), ParamArray forms() As String) As String
         StartAs("RPOS6", "rpos6db", "1")
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms( VF_FORM_NAME,VF_COUNTRY) values('" & state & "','INDIA')")
+        UseState(state)
         Dim dir = Path.Combine(apppath, "Monthly_vat", Format(from, "ddMMMyyyy") & "_" & Format([to], "ddMMMyyyy") & "_Compid_1")
         If Directory.Exists(dir) Then Array.ForEach(Directory.GetFiles(dir, "*.xml"), AddressOf File.Delete)
         Dim f = OpenMain()

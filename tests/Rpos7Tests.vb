@@ -1,5 +1,4 @@
 Imports VATGenerator
-Imports XL = Microsoft.Office.Interop.Excel
 
 Public Class Rpos7Tests
     Implements IDisposable
@@ -15,8 +14,7 @@ Public Class Rpos7Tests
     <Fact>
     Public Sub GenerateTwiceFillsTheFormFromTheRebuiltViews()
         StartAs("RPOS7", "rpos7db", "1")
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('TAMILNADU', 'INDIA')")
+        UseState("TAMILNADU")
         Dim folder = Path.Combine(apppath, "Monthly_vat", "01Apr2024_30Apr2024_Compid_1")
         Dim f = OpenMain()
         SetPeriod(f, New Date(2024, 4, 1), New Date(2024, 4, 30))
@@ -26,14 +24,10 @@ Public Class Rpos7Tests
             Dim texts = Answer(Sub() f.cmdExport.PerformClick())
             Assert.Equal(1, texts.Count)
             Assert.StartsWith("Successfully Exported!", texts(0))
-            Dim x As New XL.Application
-            x.Workbooks.Open(Path.Combine(folder, "FORM_I.xls"))
-            x.Sheets("RETURN").Activate()
             ' 5%: 2000 + 1000 CST + 500 URD + 800 MRP, tax 100 + 50 + 25 + 40; 14.5%: 4020 - 20 Adnl.Tax + 2000,
             ' tax 580 + 290 (BDH10408 is cancelled); exempt KPD10406 600; return PR10401 300; 120 + 435 - 215 - 870.
             Assert.Equal({4300.0, 215, 6000, 870, 600, 300, 2400, 435, -530},
-                         {"B9", "C9", "B10", "C10", "B11", "C13", "D9", "E10", "E14"}.Select(Function(a) CDbl(x.Range(a).Value)))
-            x.Quit()
+                         Cells(Path.Combine(folder, "FORM_I.xls"), "RETURN", "B9", "C9", "B10", "C10", "B11", "C13", "D9", "E10", "E14").Select(Function(v) CDbl(v)))
         Next
     End Sub
 End Class

@@ -11,8 +11,7 @@ Public Class SqlTests
     <Fact>
     Public Sub LoadRefillsVatRegisterAndDefMainRebuildsVatValues()
         StartAs("RPOS6", "rpos6db", "1")
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('TAMILNADU', 'INDIA')")
+        UseState("TAMILNADU")
         Sql("insert into vat_register (taxperc) values (99)")
         Sql("insert into QryTaxRates (taxpercentage) values (12.5)")
         Try

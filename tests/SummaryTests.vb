@@ -11,8 +11,7 @@ Public Class SummaryTests
     <Fact>
     Public Sub VatSummaryButtonWritesTheMonthsTablesAndShowsThem()
         StartAs("RPOS6", "rpos6db", "1")
-        Sql("delete from vat_forms")
-        Sql("insert into vat_forms (VF_FORM_NAME, VF_COUNTRY) values ('TAMILNADU', 'INDIA')")
+        UseState("TAMILNADU")
         Dim f = OpenMain()
         SetPeriod(f, New Date(2024, 4, 1), New Date(2024, 4, 30))
         ' With 14.5 out of the register (the form load puts it back), its figures move to the other-rate rows.
