@@ -22,7 +22,7 @@
 --   rate | GetTotalPurchaseTax: VAT_VALUES tag P (amt / tax)  | GetPrhsReturnTax: tag PRPC (amt / tax)
 --   0    |  600 /   0                                          |   50 /   0
 --   5    | 4300 / 215; discount 20, CST 1000 / 50, URD 500 / 25 |  300 /  15
---   14.5 | 6000 / 870; surcharge 20, CST 2000 / 290            |  200 /  29 (CST) + cancelled purchase 1000 / 145
+--   14.5 | 6000 / 870; surcharge 20, CST 2000 / 290            |  200 /  29 (CST); the cancelled purchase is hidden (iHideCancel = 1)
 --   GetTotalPurchaseTax = 740 (215 + 870 + 20 - 50 - 290 - 25).  MRP run: PMRP 5% 800 / 40; no PRPCMRP rows.
 --   FreeTax is 'N' in the rebuilt views, so TOTPURTAXFREEAMT and TOTPURRETTAXFREEAMT are 0.
 -- Sales, sales returns and the Karnataka sales/return tables are seed.sql's company 1 April rows (names without

@@ -18,7 +18,8 @@
 --   0    |  500f /   0         | 100f /  0          |  -                           |  600f /   0         |  50f /  0
 --   5    | 2400f / 120f        | 200f / 10f         |  -                           | 4300f / 215f        | 300f / 15f
 --   14.5 | 3000f / 435f        | 400f / 58f         | 1000 / 145                   | 6000f / 870f        | 200f / 29f
---   purch. cancelled (C1 Apr only): 14.5: 1000 / 145 (so PRPC 14.5 in C1 Apr = 1200 / 174, SRBC 14.5 = 1400 / 203).
+--   purch. cancelled (C1 Apr only): 14.5: 1000 / 145; the program hides cancelled bills (iHideCancel = 1), so PRPC 14.5
+--   in C1 Apr stays 200 / 29 and SRBC 14.5 400 / 58.
 -- Parts of the above:
 --   sales 5: discount 10f, CST sales 1000f / 50f (CSTSAL5), of goods bought CST 1000f / 50f (CSTPURSAL5),
 --            TAXON MRP 400f / 20f with MRP value 500f, MRP tax 25f, inclusive tax 20f;  sales 14.5: surcharge 10f.
