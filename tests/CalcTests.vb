@@ -7,11 +7,11 @@ Imports VATGenerator
 ''' Company 1, May 2024: twice April's figures, and no special characters, so no question is asked.
 ''' </summary>
 Public Class CalcTests
-    Implements IDisposable
+    Inherits MainWindowTests
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         defExportType = "E"
-        DisposeMain()
+        MyBase.Dispose()
     End Sub
 
     Private Shared Function OpenMay() As frmMain

@@ -1,11 +1,7 @@
 Imports VATGenerator
 
 Public Class ConsolidatedTests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     ''' <summary>Starts the program for the company (TAMILNADU forms) with the month from and FORM_I ticked.</summary>
     Private Function Open(ByVal company As String, ByVal from As Date, ParamArray flags() As String) As frmMain

@@ -2,14 +2,10 @@ Imports System.Xml
 Imports VATGenerator
 
 Public Class GenerateTests
-    Implements IDisposable
+    Inherits MainWindowTests
 
     Private ReadOnly Folder As String = Path.Combine(apppath, "Monthly_vat", "01Apr2024_30Apr2024_Compid_1")
     Private ReadOnly MayFolder As String = Path.Combine(apppath, "Monthly_vat", "01May2024_31May2024_Compid_1")
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
 
     ''' <summary>Starts as the seed's RPOS6 company 1 in TAMILNADU for the month, with only the given forms ticked.</summary>
     Private Function OpenMonth(ByVal month As Integer, ParamArray forms() As String) As frmMain

@@ -102,3 +102,12 @@ Public Module Harness
         f.dtpTo.Value = [to]
     End Sub
 End Module
+
+''' <summary>A test class that opens the main window: it is disposed (not closed) after each test.</summary>
+Public MustInherit Class MainWindowTests
+    Implements IDisposable
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        DisposeMain()
+    End Sub
+End Class

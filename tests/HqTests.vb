@@ -2,11 +2,7 @@ Imports VATGenerator
 
 ''' <summary>Head office: needs the HQ stand-in (stubs/HQ/start.sh) on the port of NetTrade's ftp_settings.</summary>
 Public Class HqTests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     ''' <summary>Starts at head office as a new process would: the login fills the global area table once per process.</summary>
     Private Function OpenHq() As frmMain

@@ -1,11 +1,7 @@
 Imports VATGenerator
 
 Public Class KarnatakaTests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     ''' <summary>Sets the state as the Setup dialog does, ticks the forms and presses Generate; returns the folder and the messages.</summary>
     Private Function Generate(ByVal state As String, ByVal from As Date, ByVal [to] As Date, ByRef texts As List(Of String), ParamArray forms() As String) As String

@@ -1,11 +1,7 @@
 Imports VATGenerator
 
 Public Class Rpos7Tests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     ''' <summary>
     ''' RPOS7 rebuilds its purchase views from the base tables on every Generate; both runs give the

@@ -2,11 +2,7 @@ Imports System.Data.SqlClient
 Imports VATGenerator
 
 Public Class SqlTests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     <Fact>
     Public Sub LoadRefillsVatRegisterAndDefMainRebuildsVatValues()

@@ -2,11 +2,7 @@ Imports System.Reflection
 Imports VATGenerator
 
 Public Class StartupTests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     <Fact>
     Public Sub CommandLineSetsGlobalsAndHqForcesCode7()

@@ -2,11 +2,7 @@ Imports System.Text.RegularExpressions
 Imports VATGenerator
 
 Public Class SummaryTests
-    Implements IDisposable
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        DisposeMain()
-    End Sub
+    Inherits MainWindowTests
 
     <Fact>
     Public Sub VatSummaryButtonWritesTheMonthsTablesAndShowsThem()
