@@ -53,7 +53,7 @@ Public Class GenerateTests
 
         ' The filled form: the period's figures per rate, the purchase return and the computed formula.
         Assert.Equal({"29123456789", "Sri Lakshmi Medicals", "4300", "215", "2400", "120", "6000", "870", "3000", "435", "600", "500", "300", "-530"},
-                     Cells(Path.Combine(Folder, "FORM_I.xls"), "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14"))
+                     FormI(Folder))
         ' The annexure: the seven sales of April that are not cancelled, from row 5.
         Assert.Equal({"1", "S10401", "1050", "50", "7", "S10408", "1145", "145", ""},
                      Cells(Path.Combine(Folder, "FORM_I.xls"), "ANNEX", "A5", "B5", "D5", "E5", "A11", "B11", "D11", "E11", "B12"))

@@ -88,6 +88,11 @@ Public Module Harness
         Return values
     End Function
 
+    ''' <summary>FORM_I's RETURN sheet in the folder: TIN, shop name, the figures per rate, the purchase return and the formula.</summary>
+    Public Function FormI(ByVal folder As String) As String()
+        Return Cells(Path.Combine(folder, "FORM_I.xls"), "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14")
+    End Function
+
     ''' <summary>Ticks the grid rows whose form names are given.</summary>
     Public Sub Tick(ByVal f As frmMain, ParamArray forms() As String)
         For Each row In f.DtGrid.Rows

@@ -77,7 +77,7 @@ Public Class HqTests
         Assert.StartsWith("Successfully Exported!", texts.Last)
         Dim book = Path.Combine(folder, "FORM_I.xls")
         Assert.Equal("33123456789|HQ TEST OUTLET|2000|100|3000|150|1500|217.5|3000|435|800|1000|300|267.5",
-                     String.Join("|", Cells(book, "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14")))
+                     String.Join("|", FormI(folder)))
         Assert.Equal("1|S001|1000|0|5|S005|2290|290|", String.Join("|", Cells(book, "ANNEX", "A5", "B5", "D5", "E5", "A9", "B9", "D9", "E9", "B10")))
 
         ' A second start for the same period asks; No keeps the imported rows (one taken away here stays away).

@@ -21,7 +21,7 @@ Public Class OutletTests
     Private Sub AssertForm(ByVal tin As String, ByVal name As String, ByVal factor As Double)
         Dim figures = {4300.0, 215, 2400, 120, 6000, 870, 3000, 435, 600, 500, 300, -530}.Select(Function(x) CStr(x * factor))
         Assert.Equal({tin, name}.Concat(figures),
-                     Cells(Path.Combine(Folder, "FORM_I.xls"), "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14"))
+                     FormI(Folder))
     End Sub
 
     ''' <summary>
