@@ -37,7 +37,7 @@ Partial Public Class Functions
 
             End If
 
-            stryear = Year(dtpFrom) & String.Format(CStr(Month(dtpFrom)), "00")
+            stryear = Year(dtpFrom) & Format(Month(dtpFrom), "00")
 
             Dim strSaleRetFilter As String
             Dim SAL_AMT As String
@@ -160,7 +160,7 @@ Partial Public Class Functions
                         ' labelled by its start month.
                         Filewritestream.Write("<RetPerdEnd>" & Year(dtpFrom) & "</RetPerdEnd>" & vbCrLf)
                         Filewritestream.Write("<FilingType>M</FilingType>" & vbCrLf)
-                        Filewritestream.Write("<Period>" & String.Format(CStr(Month(dtpFrom)), "00") & "</Period>" & vbCrLf)
+                        Filewritestream.Write("<Period>" & Format(Month(dtpFrom), "00") & "</Period>" & vbCrLf)
                         Filewritestream.Write("<PurchaseInvoiceDetails>" & vbCrLf & "<SelTin>" & dtPurInv.Rows(i).Item("Vat_Tin") & "</SelTin>" & vbCrLf)
                         Filewritestream.Write("<SelName>" & dtPurInv.Rows(i).Item("Dist_Name") & "</SelName>" & vbCrLf)
                         If dtPurInv.Rows(i).Item("TAG") = "P" Then
@@ -205,7 +205,7 @@ Partial Public Class Functions
                         Filewritestream.Write("<TinNo>" & strVATTIN & "</TinNo>" & vbCrLf)
                         Filewritestream.Write("<RetPerdEnd>" & Year(dtpFrom) & "</RetPerdEnd>" & vbCrLf)
                         Filewritestream.Write("<FilingType>M</FilingType>" & vbCrLf)
-                        Filewritestream.Write("<Period>" & String.Format(CStr(Month(dtpFrom)), "00") & "</Period>" & vbCrLf)
+                        Filewritestream.Write("<Period>" & Format(Month(dtpFrom), "00") & "</Period>" & vbCrLf)
                         Filewritestream.Write("<SaleInvoiceDetails>" & vbCrLf & "<PurTin>" & dtSalesI.Rows(i).Item("Vat_Tin") & "</PurTin>" & vbCrLf)
                         Filewritestream.Write("<PurName>" & dtSalesI.Rows(i).Item("CUST_NAME") & "</PurName>" & vbCrLf)
 
@@ -242,7 +242,7 @@ Partial Public Class Functions
                         Filewritestream.Write("<TinNo>" & strVATTIN & "</TinNo>" & vbCrLf)
                         Filewritestream.Write("<RetPerdEnd>" & Year(dtpFrom) & "</RetPerdEnd>" & vbCrLf)
                         Filewritestream.Write("<FilingType>M</FilingType>" & vbCrLf)
-                        Filewritestream.Write("<Period>" & String.Format(CStr(Month(dtpFrom)), "00") & "</Period>" & vbCrLf)
+                        Filewritestream.Write("<Period>" & Format(Month(dtpFrom), "00") & "</Period>" & vbCrLf)
                         Filewritestream.Write("<TranCode>I</TranCode>" & vbCrLf)
                         Filewritestream.Write("<DebitInvoiceDetails>" & vbCrLf & "<DebitNo>" & dtPurDebit.Rows(i).Item("PR_NO") & "</DebitNo>" & vbCrLf)
                         Filewritestream.Write("<DebitDate>" & Format(dtPurDebit.Rows(i).Item("PR_Date"), "yyyy-MM-dd") & "</DebitDate>" & vbCrLf)
@@ -286,7 +286,7 @@ Partial Public Class Functions
                         Filewritestream.Write("<TinNo>" & strVATTIN & "</TinNo>" & vbCrLf)
                         Filewritestream.Write("<RetPerdEnd>" & Year(dtpFrom) & "</RetPerdEnd>" & vbCrLf)
                         Filewritestream.Write("<FilingType>M</FilingType>" & vbCrLf)
-                        Filewritestream.Write("<Period>" & String.Format(CStr(Month(dtpFrom)), "00") & "</Period>" & vbCrLf)
+                        Filewritestream.Write("<Period>" & Format(Month(dtpFrom), "00") & "</Period>" & vbCrLf)
                         Filewritestream.Write("<TranCode>I</TranCode>" & vbCrLf)
                         Filewritestream.Write("<CreditInvoiceDetails>" & vbCrLf & "<CreditNo>" & dtSalesCredit.Rows(i).Item("SR_NO") & "</CreditNo>" & vbCrLf)
                         Filewritestream.Write("<CreditDate>" & Format(dtSalesCredit.Rows(i).Item("SR_DATE"), "yyyy-MM-dd") & "</CreditDate>" & vbCrLf)
@@ -329,7 +329,7 @@ Partial Public Class Functions
                         Filewritestream.Write("<TinNo>" & strVATTIN & "</TinNo>" & vbCrLf)
                         Filewritestream.Write("<RetPerdEnd>" & Year(dtpFrom) & "</RetPerdEnd>" & vbCrLf)
                         Filewritestream.Write("<FilingType>M</FilingType>" & vbCrLf)
-                        Filewritestream.Write("<Period>" & String.Format(CStr(Month(dtpFrom)), "00") & "</Period>" & vbCrLf)
+                        Filewritestream.Write("<Period>" & Format(Month(dtpFrom), "00") & "</Period>" & vbCrLf)
                         Filewritestream.Write("<ISPurInv>" & vbCrLf & "<SelTin>" & dtCSTPurDetail.Rows(i).Item("vat_tin") & "</SelTin>" & vbCrLf)
                         ' Unlike the local files, '/' is also stripped, and names and addresses
                         ' are cut to 40 characters.
@@ -374,7 +374,7 @@ Partial Public Class Functions
                         Filewritestream.Write("<TinNo>" & strVATTIN & "</TinNo>" & vbCrLf)
                         Filewritestream.Write("<RetPerdEnd>" & Year(dtpFrom) & "</RetPerdEnd>" & vbCrLf)
                         Filewritestream.Write("<FilingType>M</FilingType>" & vbCrLf)
-                        Filewritestream.Write("<Period>" & String.Format(CStr(Month(dtpFrom)), "00") & "</Period>" & vbCrLf)
+                        Filewritestream.Write("<Period>" & Format(Month(dtpFrom), "00") & "</Period>" & vbCrLf)
                         Filewritestream.Write("<ISSalesInv>" & vbCrLf & "<PurTin>" & dtCSTSalesDetail.Rows(i).Item("vat_tin") & "</PurTin>" & vbCrLf)
                         Filewritestream.Write("<PurName>" & IIf(IsDBNull(dtCSTSalesDetail.Rows(i).Item("CUST_NAME")), " ", VB.Left(Replace(Replace(Replace(Replace(dtCSTSalesDetail.Rows(i).Item("CUST_NAME"), "/", ""), "&", ""), "<", ""), ">", ""), 40)) & "</PurName>" & vbCrLf)
                         Filewritestream.Write("<PurAddr>" & VB.Left(Replace(Replace(Replace(dtCSTSalesDetail.Rows(i).Item("CUST_ADDR"), "&", ""), "<", ""), ">", ""), 40) & "</PurAddr>" & vbCrLf)
@@ -400,7 +400,8 @@ Partial Public Class Functions
             Filewritestream.Close()
         Catch ex As Exception
             ' Errors are logged and not rethrown, so a failed export looks the same to the caller
-            ' as a successful one.
+            ' as a successful one. The file written so far is closed.
+            If Filewritestream IsNot Nothing Then Filewritestream.Close()
             WriteErrorLog(ex.Message, True, "Functions", "Karnatakaefile", False, "")
         End Try
     End Function

@@ -323,7 +323,8 @@ Partial Public Class Functions
 
             End If
 
-            sSelectQry = " Distinct PTaxPerc"
+            ' A return line without deduction rows has no rate in the view; it counts as rate 0.
+            sSelectQry = " Distinct isnull(PTaxPerc,0) PTaxPerc"
 
             ' A non-zero iHideReturn skips returns entirely. dRPercrorg is then never sized,
             ' and it is read only under the same flag further down.
@@ -386,7 +387,7 @@ Partial Public Class Functions
                             " COMPID = '" & iglbCompCode & "' and " & sTagStr & _
                             " PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & _
                             sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & _
-                            sDateSpliter & SQRYCOND & " AND PTaxPerc = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
+                            sDateSpliter & SQRYCOND & " AND isnull(PTaxPerc,0) = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
                         Else
                             dtData = SQLCONN.GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as " & _
                             "TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType " & _
@@ -394,7 +395,7 @@ Partial Public Class Functions
                             " COMPID = '" & iglbCompCode & "' and " & sTagStr & _
                             " PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & _
                             sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & _
-                            sDateSpliter & SQRYCOND & " AND PTaxPerc = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
+                            sDateSpliter & SQRYCOND & " AND isnull(PTaxPerc,0) = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
                         End If
                     ElseIf iPurRetAdjDate = 0 Then
                         dtData = SQLCONN.GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, " & _
@@ -403,7 +404,7 @@ Partial Public Class Functions
                                 " COMPID = '" & iglbCompCode & "' and " & _
                                 " PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & _
                                 sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & _
-                                sDateSpliter & SQRYCOND & "  AND PTaxPerc = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
+                                sDateSpliter & SQRYCOND & "  AND isnull(PTaxPerc,0) = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
 
                     Else
                         dtData = SQLCONN.GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, " & _
@@ -412,7 +413,7 @@ Partial Public Class Functions
                                 " PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & _
                                 sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & _
                                 sDateSpliter & SQRYCOND & " AND " & _
-                                " PTaxPerc = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
+                                " isnull(PTaxPerc,0) = " & dtMain.Rows(iind).Item("PTaxPerc") & " Group By PurcType", Nothing)
                     End If
 
                     For iCount = 0 To dtData.Rows.Count - 1

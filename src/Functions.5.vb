@@ -209,14 +209,14 @@ Partial Public Class Functions
                             lSRSurAmt = lSRSurAmt + SalesRetData.Rows(iCanRowNo).Item("TotSurchargeAmt")
                             lMRPValueSRet = lMRPValueSRet + SalesRetData.Rows(iCanRowNo).Item("mrpval")
                             lMRPTaxSRet = lMRPTaxSRet + SalesRetData.Rows(iCanRowNo).Item("mrptax")
-                        End If
-                        If UCase(SalesRetData.Rows(iCanRowNo).Item("SlsType")) = "CST SALES" Then
-                            lCSTTax = lCSTTax + SalesRetData.Rows(iCanRowNo).Item("TotSTaxAmt")
-                            lCSTAmount = lCSTAmount + SalesRetData.Rows(iCanRowNo).Item("TotSlsAmt")
-                        End If
-                        If UCase(SalesRetData.Rows(iCanRowNo).Item("PrhsType")) = "CST PURCHASE" Then
-                            lWOTax = lWOTax + SalesRetData.Rows(iCanRowNo).Item("TotSTaxAmt")
-                            lWOAmount = lWOAmount + SalesRetData.Rows(iCanRowNo).Item("TotSlsAmt")
+                            If UCase(SalesRetData.Rows(iCanRowNo).Item("SlsType")) = "CST SALES" Then
+                                lCSTTax = lCSTTax + SalesRetData.Rows(iCanRowNo).Item("TotSTaxAmt")
+                                lCSTAmount = lCSTAmount + SalesRetData.Rows(iCanRowNo).Item("TotSlsAmt")
+                            End If
+                            If UCase(SalesRetData.Rows(iCanRowNo).Item("PrhsType")) = "CST PURCHASE" Then
+                                lWOTax = lWOTax + SalesRetData.Rows(iCanRowNo).Item("TotSTaxAmt")
+                                lWOAmount = lWOAmount + SalesRetData.Rows(iCanRowNo).Item("TotSlsAmt")
+                            End If
                         End If
                     Next
                     dSlsTags = dSlsTags + lSRTax + lSRSurAmt
@@ -234,9 +234,8 @@ Partial Public Class Functions
                     k = k + 1
 
                 Next
-
-                GetSlsReturnTax = dSlsTags
             End If
+            GetSlsReturnTax = dSlsTags
 
             ' Every column of the scratch table is created as float.
             sRetOrCanTaxPerc = "float"

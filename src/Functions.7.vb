@@ -38,6 +38,7 @@ Partial Public Class Functions
         Dim sSearchID As String
         Dim sInvnoRet_List As String
         Dim sS As String
+        Dim sw As StreamWriter = Nothing
 
         Try
 
@@ -97,7 +98,7 @@ Partial Public Class Functions
 
             ' StreamWriter with only a path writes UTF-8 without a byte-order mark. Its output is
             ' buffered, so the file on disk is complete only after Close at 941.
-            Dim sw As New StreamWriter(strVATFileTextPath)
+            sw = New StreamWriter(strVATFileTextPath)
             sw.Write("")
             Dim FromDate As Object
             Dim ToDate As Object
@@ -141,7 +142,7 @@ Partial Public Class Functions
                 strshopname = SQLCONN.GetValueFromTbl("SELECT mc_name From MED_COMPANY where mc_id = '" & iglbCompCode & "'", True, Nothing, 30)
 
             ElseIf PRODUCTCODE = 6 Then
-                Dim DT_CMP As DataTable = SQLCONN.GetDataTable("select companyname,address1,address2,city,vattinno,telephone,faxno,pincode from acccompanymaster where CompanyCode =" & iglbCompCode & " order by companycode", Nothing)
+                Dim DT_CMP As DataTable = SQLCONN.GetDataTable("select companyname,address1,address2,city,isnull(vattinno,'') vattinno,telephone,isnull(faxno,'') faxno,pincode from acccompanymaster where CompanyCode =" & iglbCompCode & " order by companycode", Nothing)
                 For i = 0 To DT_CMP.Rows.Count - 1
                     strshopname = DT_CMP.Rows(i)("companyname")
                     strshopaddr1 = DT_CMP.Rows(i)("address1")
@@ -149,7 +150,7 @@ Partial Public Class Functions
                     strshopaddr3 = DT_CMP.Rows(i)("city")
                     strshoptel = DT_CMP.Rows(i)("telephone")
                     strShopFAX = DT_CMP.Rows(i)("faxno")
-                    ' Same stripping as for GIRNO. A NULL vattinno ends the run the same way.
+                    ' Same stripping as for GIRNO; a NULL vattinno or faxno reads as empty.
                     strVATTIN = Replace(Replace(DT_CMP.Rows(i)("vattinno"), "\", ""), "/", "")
                     strshopPin = DT_CMP.Rows(i)("pincode")
                 Next
@@ -1051,7 +1052,8 @@ Partial Public Class Functions
 
         Catch ex As Exception
             ' Only ex.Message is logged and the exception is not rethrown, so the caller cannot
-            ' tell from this method whether the file was written in full.
+            ' tell from this method whether the file was written in full. What was written is closed.
+            If sw IsNot Nothing Then sw.Close()
             WriteErrorLog(ex.Message, True, "Functions", "DynamicGroupValuesToForm", False, "")
         End Try
 

@@ -27,18 +27,20 @@ Partial Public Class Functions
         End If
         STR_MYAPP_PATH = My.Application.Info.DirectoryPath
         fs = New StreamWriter(My.Application.Info.DirectoryPath + "\Karnataka_Negative_tax.log", True)
-
-        fs.WriteLine(vbCrLf & vbCrLf & "Karnataka negative vat Status :" & Now)
-        fs.WriteLine("--------------------------------------------------")
-        fs.WriteLine(vbCrLf & "-------------------------------------------------")
-        fs.WriteLine("Bill_no    Bill_date    Bill_amount    Tax_amount")
-        fs.WriteLine("-------------------------------------------------")
-        ' Each row needs the columns BILL_NO, Bill_Date, Bill_Amount and tax_Amount. An empty
-        ' table gives a log with headers only.
-        For i = 0 To rsPrechk.Rows.Count - 1    'for loop for checking amount and write into log file
-            fs.WriteLine(rsPrechk.Rows(i)("BILL_NO") & "         " & Format(rsPrechk.Rows(i)("Bill_Date"), "dd-MM-yy") & "         " & rsPrechk.Rows(i)("Bill_Amount") & "         " & rsPrechk.Rows(i)("tax_Amount"))
-        Next
-        fs.Close()
+        Try
+            fs.WriteLine(vbCrLf & vbCrLf & "Karnataka negative vat Status :" & Now)
+            fs.WriteLine("--------------------------------------------------")
+            fs.WriteLine(vbCrLf & "-------------------------------------------------")
+            fs.WriteLine("Bill_no    Bill_date    Bill_amount    Tax_amount")
+            fs.WriteLine("-------------------------------------------------")
+            ' Each row needs the columns BILL_NO, Bill_Date, Bill_Amount and tax_Amount. An empty
+            ' table gives a log with headers only.
+            For i = 0 To rsPrechk.Rows.Count - 1    'for loop for checking amount and write into log file
+                fs.WriteLine(rsPrechk.Rows(i)("BILL_NO") & "         " & Format(rsPrechk.Rows(i)("Bill_Date"), "dd-MM-yy") & "         " & rsPrechk.Rows(i)("Bill_Amount") & "         " & rsPrechk.Rows(i)("tax_Amount"))
+            Next
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
 #Region "Reflection"
@@ -133,7 +135,7 @@ Partial Public Class Functions
                         "FROM QRYVATPURTNA1 WHERE BILL_DATE>=" + sDateSpliter + Format(dtpFrom, "yyyy-MM-dd") + sDateSpliter + "  AND " & _
                         "BILL_DATE <= " + sDateSpliter + Format(dtpTo, "yyyy-MM-dd") + sDateSpliter & " " & _
                         secondHlfQry + whr_qry + " AND PRHSTYPE = 'CST PURCHASE' AND PUR_CATG <> 'S' GROUP BY VAT_TIN,DIST_NAME,DIST_ADDRESS,INV_NO,BILL_DATE,PURCHASEORDER_NO,PURCHASEORDER_DATE,COM_CODE " & _
-                        "ORDER BY DIST_NAME"
+                        "ORDER BY DIST_NAME,VAT_TIN"
                 L_rs = SQLCONN.GetDataTable(sQuery, Nothing)
             Else
                 ' In this branch grnOrInvDate picks which column the period filter uses. In the
@@ -144,7 +146,7 @@ Partial Public Class Functions
                            "COM_CODE,INV_NO,BILL_DATE,SUM(round(PUR_AMT+PTAX_AMT,0)) AS PUR_AMOUNT,PURCHASEORDER_NO,PURCHASEORDER_DATE " & _
                            "FROM QRYVATPURTNA1 WHERE " + grnOrInvDate + ">=" + sDateSpliter + Format(dtpFrom, "yyyy-MM-dd") + sDateSpliter & "  AND " & _
                            "" + grnOrInvDate + " <= " + sDateSpliter + Format(dtpTo, "yyyy-MM-dd") + sDateSpliter & " " & _
-                           secondHlfQry + whr_qry + " AND PRHSTYPE = 'CST PURCHASE' AND PUR_CATG <> 'S' GROUP BY VAT_TIN,DIST_NAME,DIST_ADDRESS,INV_NO,MRC_DATE,PURCHASEORDER_NO,PURCHASEORDER_DATE,COM_CODE,BILL_DATE ORDER BY DIST_NAME "
+                           secondHlfQry + whr_qry + " AND PRHSTYPE = 'CST PURCHASE' AND PUR_CATG <> 'S' GROUP BY VAT_TIN,DIST_NAME,DIST_ADDRESS,INV_NO,MRC_DATE,PURCHASEORDER_NO,PURCHASEORDER_DATE,COM_CODE,BILL_DATE ORDER BY DIST_NAME,VAT_TIN "
                 L_rs = SQLCONN.GetDataTable(sQuery, Nothing)
             End If
             ' Clear the shared column name once both queries have been built.
@@ -172,17 +174,18 @@ Partial Public Class Functions
                     fil2.Write("")
                     fil2.Write("<invoiceList>" & vbCrLf)
                     For i = 0 To L_rs.Rows.Count - 1
-                        ' This relies on the ORDER BY DIST_NAME in the query, which keeps each
-                        ' supplier's rows together. One file is open at a time, and a file closes
-                        ' when the name changes.
-                        If L_rs.Rows(i)("DIST_NAME") = dist_name Then
+                        ' This relies on the ORDER BY DIST_NAME,VAT_TIN in the query, which keeps
+                        ' each supplier's rows together. One file is open at a time, and a file
+                        ' closes when the name or TIN changes.
+                        If L_rs.Rows(i)("DIST_NAME") = dist_name And L_rs.Rows(i)("VAT_TIN") = dist_tin Then
                             fil2.Write("<invoice>" & vbCrLf)
                             fil2.Write("<formType>C</formType>" & vbCrLf)
                             fil2.Write("<sellerTin>" & L_rs.Rows(i)("VAT_TIN") & "</sellerTin>" & vbCrLf)
-                            fil2.Write("<company>" & L_rs.Rows(i)("DIST_NAME") & "</company>" & vbCrLf)
-                            fil2.Write("<address>" & L_rs.Rows(i)("DIST_ADDRESS") & "</address>" & vbCrLf)
+                            ' Free text is escaped, so "&" or "<" in it keeps the file well-formed.
+                            fil2.Write("<company>" & Security.SecurityElement.Escape(L_rs.Rows(i)("DIST_NAME") & "") & "</company>" & vbCrLf)
+                            fil2.Write("<address>" & Security.SecurityElement.Escape(L_rs.Rows(i)("DIST_ADDRESS") & "") & "</address>" & vbCrLf)
                             fil2.Write("<state>" & "." & "</state>" & vbCrLf)
-                            fil2.Write("<invoiceNumber>" & L_rs.Rows(i)("INV_NO") & "</invoiceNumber>" & vbCrLf)
+                            fil2.Write("<invoiceNumber>" & Security.SecurityElement.Escape(L_rs.Rows(i)("INV_NO") & "") & "</invoiceNumber>" & vbCrLf)
                             fil2.Write("<invoiceDate>" & Format(L_rs.Rows(i)("Bill_Date"), "dd-MMM-yyyy") & "</invoiceDate>" & vbCrLf)
                             ' "#0" writes a whole number with no thousands separator, for example
                             ' 150.
@@ -190,7 +193,7 @@ Partial Public Class Functions
                             ' A null commodity code is written as "." to match the other
                             ' placeholder fields.
                             fil2.Write("<commodity>" & IIf(IsDBNull(L_rs.Rows(i)("COM_CODE")) = True, ".", L_rs.Rows(i)("COM_CODE")) & "</commodity>" & vbCrLf)
-                            fil2.Write("<purchaseOrderNumber>" & L_rs.Rows(i)("PURCHASEORDER_NO") & "</purchaseOrderNumber>" & vbCrLf)
+                            fil2.Write("<purchaseOrderNumber>" & Security.SecurityElement.Escape(L_rs.Rows(i)("PURCHASEORDER_NO") & "") & "</purchaseOrderNumber>" & vbCrLf)
                             fil2.Write("<purchaseOrderDate>" & L_rs.Rows(i)("PURCHASEORDER_DATE") & "</purchaseOrderDate>" & vbCrLf)
                             fil2.Write("<purpose>R</purpose>" & vbCrLf)
                             fil2.Write("</invoice>" & vbCrLf & vbCrLf)
@@ -222,6 +225,7 @@ Partial Public Class Functions
 
             End If
         Catch ex As Exception
+            If fil2 IsNot Nothing Then fil2.Close()
             Call ErrorHandler.WriteErrorLog(ex.Message, True, "Functions", "MeghalayaAnnexure", False, "")
         End Try
     End Function

@@ -236,8 +236,9 @@ Public Class VatSettings
                 If Cmbstate.Items.Count <> 0 Then Cmbstate.SelectedIndex = 0
                 Cmbstate.Enabled = True
             End If
-            Cmbstate.Text = sState
+            ' The country goes first: its change handler rebuilds the states and selects the first.
             cmbcountry.Text = Scntry
+            Cmbstate.Text = sState
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "VatSettings", "LoadCountry", False, "")
         End Try

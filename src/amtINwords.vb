@@ -6,7 +6,7 @@ Module amtINwords
     Public Function SpellNumber(ByVal MyNumber) As String
 
         Dim Temp As Integer
-        Dim Rupees As String, Paisa As String
+        Dim Rupees As String, Paisa As String, Sign As String = ""
         Dim DecimalPlace, iCount, HundredCount
         Dim Hundreds
         Dim Words() As String
@@ -27,6 +27,11 @@ Module amtINwords
         ' Str always uses a period as the decimal separator and puts a space before positive
         ' numbers, which Trim removes.
         MyNumber = Trim(Str(MyNumber))
+        ' A negative amount is spelled as its size, after "Minus".
+        If Left(MyNumber, 1) = "-" Then
+            Sign = "Minus "
+            MyNumber = Mid(MyNumber, 2)
+        End If
         ' The limit keeps crores to the two digits that the loop reads at iCount 4.
         If MyNumber > 999999999.99 Then
             SpellNumber = "Digit excced Maximum limit"
@@ -122,7 +127,7 @@ Module amtINwords
         End Select
 
         ' Rupees is never empty after the Select above, so the result always ends in Only.
-        If Rupees <> "" Or Paisa <> "" Then SpellNumber = Rupees & Paisa & " Only"
+        If Rupees <> "" Or Paisa <> "" Then SpellNumber = Sign & Rupees & Paisa & " Only"
         SpellNumber = Trim(SpellNumber)
         
         HundredCount = 0

@@ -111,7 +111,7 @@ Partial Public Class frmMain
 
             ' Each column here is the sales figure minus the matching purchase figure. For
             ' example, sales tax 120 less purchase tax 80 shows 40 in the tax column.
-            strHtml = ("<tr><tH>Total payable tax  amount </th>  <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST)) & "</th> <th>" & CDbl(totalsalereturnamt_L + totalsalereturnamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totalsalereturntaxamt_L + totalsalereturntaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST) - (totalsalereturnamt_L + totalsalereturnamt_CST) - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST) - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST) - totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</th>  </tr>")
+            strHtml = ("<tr><tH>Total payable tax  amount </th>  <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST)) & "</th> <th>" & CDbl(totalsalereturnamt_L + totalsalereturnamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totalsalereturntaxamt_L + totalsalereturntaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST) - (totalsalereturnamt_L + totalsalereturnamt_CST) + (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST) - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST) + (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th>  </tr>")
             objWriter.Write(strHtml)
             strHtml = ("</table>")
             objWriter.Write(strHtml)
@@ -152,20 +152,20 @@ Partial Public Class frmMain
             ' Only rows whose VV_TAX_PERC is absent from vat_register land in the other-tax rows.
             ' A rate shows here until it is added to the register, and after that it moves into
             ' the loop above.
-            totalsaleamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totaltaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalsalereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalsalereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalsaleamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TRANSAMT) from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totaltaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TAXAMT) from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalsalereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TRANSAMT) from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalsalereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TAXAMT) from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
             ' Only the sale amount cell goes through Format "0.00". The other cells print the raw
             ' Double text, so two-decimal alignment holds only in that column.
             strHtml = ("<tr><td width=40%  >Other tax local sales </td> <td> " & Format(CDbl(totalsaleamt_L), "0.00") & "</td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td></tr>")
             objWriter.Write(strHtml)
 
-            totalsaleamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totaltaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalsalereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalsalereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalsaleamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTAMT) from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totaltaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTTAXAMT) from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalsalereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTAMT) from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalsalereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTTAXAMT) from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
             strHtml = ("<tr><td width=40%  >Other tax CST sales </td> <td> " & Format(CDbl(totalsaleamt_L), "0.00") & "</td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
             objWriter.Write(strHtml)
@@ -232,18 +232,18 @@ Partial Public Class frmMain
                 objWriter.Write(strHtml)
 
             Next
-            totalpurchaseamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasetaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchaseamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TRANSAMT) from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasetaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TAXAMT) from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TRANSAMT) from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_TAXAMT) from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
             strHtml = ("<tr><td width=40%  >Other tax local purchase </td> <td> " & totalpurchaseamt_L & "</td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
             objWriter.Write(strHtml)
 
-            totalpurchaseamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasetaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
-            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchaseamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTAMT) from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasetaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTTAXAMT) from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTAMT) from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
+            totalpurchasereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTTAXAMT) from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
             strHtml = ("<tr><td width=40%  >Other tax CST purchase </td> <td> " & totalpurchaseamt_L & "</td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td>  </tr>")
             objWriter.Write(strHtml)
@@ -282,7 +282,8 @@ Partial Public Class frmMain
             objWriter.Close()
         Catch ex As Exception
             ' Errors are logged and then swallowed, so the caller sees no exception. A failure
-            ' part way through can leave a partly written VatSummary.html behind.
+            ' part way through can leave a partly written VatSummary.html behind; it is closed here.
+            If objWriter IsNot Nothing Then objWriter.Close()
             ErrorHandler.WriteErrorLog(ex.Message, True, "frmMain", "createVatsummary", False, "")
         End Try
 

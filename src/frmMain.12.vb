@@ -277,6 +277,11 @@ Partial Public Class frmMain
                 cmdVatSettings.Enabled = True
             Else
                 WriteErrorLog(ex.Message, True, "frmMain", "UltraButton1_Click", False, "")
+                pbMain.Value = 0
+                cmdExport.Enabled = True
+                cmdClose.Enabled = True
+                CmdConsolidate.Enabled = True
+                cmdVatSettings.Enabled = True
             End If
             Exit Sub
         End Try

@@ -114,7 +114,7 @@ Partial Public Class frmMain
             If methodtype = "POST" Then
                 Dim byteData() As Byte
 
-                byteData = System.Text.Encoding.UTF8.GetBytes(Replace(Replace(POSTdata, "[", ""), "]", ""))
+                byteData = System.Text.Encoding.UTF8.GetBytes(POSTdata.TrimStart("["c).TrimEnd("]"c))
                 request.ContentType = "application/json"
                 request.ContentLength = byteData.Length
                 Dim Stream As Stream
@@ -142,6 +142,14 @@ Partial Public Class frmMain
                 End If
                 Dim Receivestream As Stream = responsed.GetResponseStream
                 Dim filelenght As System.Int64 = responsed.ContentLength
+                ' A chunked reply has no length (-1): it is read to its end first.
+                If filelenght < 0 Then
+                    Dim whole As New MemoryStream
+                    Receivestream.CopyTo(whole)
+                    filelenght = whole.Length
+                    Receivestream.Close()
+                    Receivestream = New MemoryStream(whole.ToArray)
+                End If
                 Dim size(filelenght) As Byte
                 Dim expfilesize As Int32 = size.Length
                 Dim i As Int32 = 0
@@ -168,6 +176,8 @@ Partial Public Class frmMain
             If ex.Message.Contains("(503) Server Unavailable") Then
                 Dim sr As StreamReader = New StreamReader(ex.Response.GetResponseStream)
                 Dim s As String = sr.ReadToEnd
+                sr.Close()
+                ex.Response.Close()
                 If (s.ToUpper.Contains("PROGRESS")) Then
                     WriteErrorLog(ex.Message, False, "frmMain", "WRequest", False, "")
                     WRequest = s.ToUpper

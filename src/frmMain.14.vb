@@ -192,6 +192,13 @@ getannexture:
             End If
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "frmmain", "cmdproceed_Click", False, "")
+            ' The user is told, and can pick again and proceed once more.
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
+            Me.Cursor = Cursors.Arrow
+            cmbvatarea.Enabled = True
+            cmbgroup.Enabled = True
+            cmbhqmonth.Enabled = True
+            cmdproceed.Enabled = True
         End Try
 
     End Sub

@@ -33,7 +33,7 @@ Partial Public Class frmMain
                 SQLCONN.ExecuteQry("insert into [VAT_FORMS] (VF_CODE,VF_FORM_NAME,VF_FORM_LOCATION,VF_COUNTRY)values('','TAMILNADU','','INDIA')", True, Nothing, 30000)
                 SQLCONN.ExecuteQry("CREATE TABLE [dbo].[VAT_REGISTER]([TAXPERC] [float] NULL,[timestamp] [timestamp] NULL,[TSID] [int] IDENTITY(1,1) NOT NULL)", True, Nothing, 30000)
 
-                SQLCONN.ExecuteQry("CREATE FUNCTION [dbo].[FormatDateTime](@dt DATETIME,@format VARCHAR(16))RETURNS VARCHAR(64)AS BEGIN DECLARE @dtVC VARCHAR(64) SELECT @dtVC = CASE @format WHEN 'LONGDATE' THEN DATENAME(dw, @dt) + ',' + SPACE(1) + DATENAME(m, @dt) + SPACE(1) + CAST(DAY(@dt) AS VARCHAR(2)) + ',' + SPACE(1) + CAST(YEAR(@dt) AS CHAR(4)) WHEN 'LONGDATEANDTIME' THEN DATENAME(dw, @dt) + ',' + SPACE(1) + DATENAME(m, @dt) + SPACE(1) + CAST(DAY(@dt) AS VARCHAR(2)) + ',' + SPACE(1) + CAST(YEAR(@dt) AS CHAR(4)) + SPACE(1) + RIGHT(CONVERT(CHAR(20), @dt - CONVERT(DATETIME, CONVERT(CHAR(8), @dt, 112)), 22), 11)   WHEN 'SHORTDATE' THEN  LEFT(CONVERT(CHAR(19), @dt, 0), 11) WHEN 'SHORTDATEANDTIME' THEN  REPLACE(REPLACE(CONVERT(CHAR(19), @dt, 0),'AM', ' AM'), 'PM', ' PM') WHEN 'UNIXTIMESTAMP' THEN   CAST(DATEDIFF(SECOND, '19700101', @dt) AS VARCHAR(64)) WHEN 'YYYYMMDD' THEN  CONVERT(CHAR(8), @dt, 112) WHEN 'YYYY-MM-DD' THEN CONVERT(CHAR(10), @dt, 23) WHEN 'YYMMDD' THEN CONVERT(VARCHAR(8), @dt, 12) WHEN 'YY-MM-DD' THEN STUFF(STUFF(CONVERT(VARCHAR(8), @dt, 12),5, 0, '-'), 3, 0, '-')WHEN 'MMDDYY' THEN  REPLACE(CONVERT(CHAR(8), @dt, 10), '-', SPACE(0))   WHEN 'MM-DD-YY' THEN    CONVERT(CHAR(8), @dt, 10)  WHEN 'MM/DD/YY' THEN CONVERT(CHAR(8), @dt, 1) WHEN 'MM/DD/YYYY' THEN CONVERT(CHAR(10), @dt, 101) WHEN 'MM/YYYY' THEN STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(4), @dt,102),3,0,'/') WHEN 'MM-YYYY' THEN STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(4), @dt,102),3,0,'/') WHEN 'MM/YY' THEN STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(2), @dt,12),3,0,'/')   WHEN 'MM-YY' THEN    STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(2), @dt,12),3,0,'/')   WHEN 'DDMMYY' THEN     REPLACE(CONVERT(CHAR(8), @dt, 3), '/', SPACE(0))    WHEN 'DD-MM-YY' THEN    REPLACE(CONVERT(CHAR(8), @dt, 3), '/', '-')     WHEN 'DD/MM/YY' THEN CONVERT(CHAR(8), @dt, 3) WHEN 'DD/MM/YYYY' THEN CONVERT(CHAR(10), @dt, 103) WHEN 'HH:MM:SS 24' THEN CONVERT(CHAR(8), @dt, 8)  WHEN 'HH:MM 24' THEN  LEFT(CONVERT(VARCHAR(8), @dt, 8), 5)  WHEN 'HH:MM:SS 12' THEN LTRIM(RIGHT(CONVERT(VARCHAR(20), @dt, 22), 11)) WHEN 'HH:MM 12' THEN LTRIM(SUBSTRING(CONVERT(VARCHAR(20), @dt, 22), 10, 5)     + RIGHT(CONVERT(VARCHAR(20), @dt, 22), 3))       ELSE       'Invalid format specified'    END    RETURN @dtVC   END", True, Nothing, 30000)
+                SQLCONN.ExecuteQry("CREATE FUNCTION [dbo].[FormatDateTime](@dt DATETIME,@format VARCHAR(16))RETURNS VARCHAR(64)AS BEGIN DECLARE @dtVC VARCHAR(64) SELECT @dtVC = CASE @format WHEN 'LONGDATE' THEN DATENAME(dw, @dt) + ',' + SPACE(1) + DATENAME(m, @dt) + SPACE(1) + CAST(DAY(@dt) AS VARCHAR(2)) + ',' + SPACE(1) + CAST(YEAR(@dt) AS CHAR(4)) WHEN 'LONGDATEANDTIME' THEN DATENAME(dw, @dt) + ',' + SPACE(1) + DATENAME(m, @dt) + SPACE(1) + CAST(DAY(@dt) AS VARCHAR(2)) + ',' + SPACE(1) + CAST(YEAR(@dt) AS CHAR(4)) + SPACE(1) + RIGHT(CONVERT(CHAR(20), @dt - CONVERT(DATETIME, CONVERT(CHAR(8), @dt, 112)), 22), 11)   WHEN 'SHORTDATE' THEN  LEFT(CONVERT(CHAR(19), @dt, 0), 11) WHEN 'SHORTDATEANDTIME' THEN  REPLACE(REPLACE(CONVERT(CHAR(19), @dt, 0),'AM', ' AM'), 'PM', ' PM') WHEN 'UNIXTIMESTAMP' THEN   CAST(DATEDIFF(SECOND, '19700101', @dt) AS VARCHAR(64)) WHEN 'YYYYMMDD' THEN  CONVERT(CHAR(8), @dt, 112) WHEN 'YYYY-MM-DD' THEN CONVERT(CHAR(10), @dt, 23) WHEN 'YYMMDD' THEN CONVERT(VARCHAR(8), @dt, 12) WHEN 'YY-MM-DD' THEN STUFF(STUFF(CONVERT(VARCHAR(8), @dt, 12),5, 0, '-'), 3, 0, '-')WHEN 'MMDDYY' THEN  REPLACE(CONVERT(CHAR(8), @dt, 10), '-', SPACE(0))   WHEN 'MM-DD-YY' THEN    CONVERT(CHAR(8), @dt, 10)  WHEN 'MM/DD/YY' THEN CONVERT(CHAR(8), @dt, 1) WHEN 'MM/DD/YYYY' THEN CONVERT(CHAR(10), @dt, 101) WHEN 'MM/YYYY' THEN STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(4), @dt,102),3,0,'/') WHEN 'MM-YYYY' THEN STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(4), @dt,102),3,0,'-') WHEN 'MM/YY' THEN STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(2), @dt,12),3,0,'/')   WHEN 'MM-YY' THEN    STUFF(CONVERT(CHAR(2), @dt,1)+CONVERT(CHAR(2), @dt,12),3,0,'-')   WHEN 'DDMMYY' THEN     REPLACE(CONVERT(CHAR(8), @dt, 3), '/', SPACE(0))    WHEN 'DD-MM-YY' THEN    REPLACE(CONVERT(CHAR(8), @dt, 3), '/', '-')     WHEN 'DD/MM/YY' THEN CONVERT(CHAR(8), @dt, 3) WHEN 'DD/MM/YYYY' THEN CONVERT(CHAR(10), @dt, 103) WHEN 'HH:MM:SS 24' THEN CONVERT(CHAR(8), @dt, 8)  WHEN 'HH:MM 24' THEN  LEFT(CONVERT(VARCHAR(8), @dt, 8), 5)  WHEN 'HH:MM:SS 12' THEN LTRIM(RIGHT(CONVERT(VARCHAR(20), @dt, 22), 11)) WHEN 'HH:MM 12' THEN LTRIM(SUBSTRING(CONVERT(VARCHAR(20), @dt, 22), 10, 5)     + RIGHT(CONVERT(VARCHAR(20), @dt, 22), 3))       ELSE       'Invalid format specified'    END    RETURN @dtVC   END", True, Nothing, 30000)
                 SQLCONN.ExecuteQry("create table dual (spl int)", True, Nothing, 30000)
             End If
             ' At head office the login panel replaces the main panel, and focus goes to the user
@@ -41,7 +41,7 @@ Partial Public Class frmMain
             PANEL.Visible = False
             pnldownload.Visible = False
             pnlhqlogin.Visible = True
-            txthqusername.Focus()
+            Me.ActiveControl = txthqusername
         Else
             pnlhqlogin.Visible = False
             pnldownload.Visible = False
@@ -91,7 +91,7 @@ Partial Public Class frmMain
                 strshoptel = dtproduct.Rows(iLoop)("PHONE")
             Next
         ElseIf PRODUCTCODE = 6 Then
-            dtproduct = SQLCONN.GetDataTable("select companyname,address1,address2,city,vattinno,telephone,faxno from acccompanymaster where CompanyCode =" & iglbCompCode & " order by companycode", Nothing)
+            dtproduct = SQLCONN.GetDataTable("select companyname,address1,address2,city,isnull(vattinno,'') vattinno,telephone,isnull(faxno,'') faxno from acccompanymaster where CompanyCode =" & iglbCompCode & " order by companycode", Nothing)
             For iLoop = 0 To dtproduct.Rows.Count - 1
                 strshopname = dtproduct.Rows(iLoop)("companyname")
                 strshopaddr1 = dtproduct.Rows(iLoop)("address1")
@@ -197,6 +197,7 @@ Partial Public Class frmMain
         If mainSubKey Is Nothing Then
             Return False
         Else
+            mainSubKey.Close()
             Return True
         End If
 

@@ -176,7 +176,11 @@ Partial Public Class frmMain
                 cmdVatSettings.Enabled = True
                 Return
             End If
-            ErrorHandler.WriteErrorLog(ex.Message, True, "frmMain", "cmdExport_Load", False) : Return
+            ErrorHandler.WriteErrorLog(ex.Message, True, "frmMain", "cmdExport_Load", False)
+            cmdExport.Enabled = True
+            cmdClose.Enabled = True
+            CmdConsolidate.Enabled = True
+            cmdVatSettings.Enabled = True
         End Try
 
     End Sub
@@ -194,7 +198,7 @@ Partial Public Class frmMain
             cmd.Parameters.Add("@result", SqlDbType.VarChar, 500)
             cmd.Parameters("@result").Direction = Data.ParameterDirection.Output
             cmd.Connection.Open()
-            cmd.ExecuteReader()
+            cmd.ExecuteNonQuery()
 
             ' A DBNull result becomes "", which the caller treats as a failure because it is not
             ' "SUCCESS".
@@ -206,6 +210,7 @@ Partial Public Class frmMain
 
             Return err_msg
         Catch ex As Exception
+            cmd.Connection.Close()
             Throw ex
         End Try
     End Function

@@ -14,6 +14,7 @@ Partial Public Class frmMain
         ' Declared outside Try so that Catch can remove the current sheet's temporary INI and log
         ' the sheet ID.
         Dim Sheeticdn As String = ""
+        Dim Str As IO.StreamReader = Nothing
         Try
 
             Dim flag As Boolean
@@ -23,7 +24,6 @@ Partial Public Class frmMain
             Dim splittxt
             Dim ExpectVat As String
 
-            Dim Str As IO.StreamReader
             Str = New IO.StreamReader(iniPath)
             Do
                 line = Str.ReadLine()
@@ -49,6 +49,7 @@ Partial Public Class frmMain
                         If System.IO.File.Exists(xlsPth) = True Then
                             System.IO.File.Delete(xlsPth)
                         End If
+                        Str.Close()
                         ResetOperation = True
                         Exit Sub
                     ElseIf (ExpectVat = "O" And defExportType = "E") Then
@@ -56,6 +57,7 @@ Partial Public Class frmMain
                         If System.IO.File.Exists(xlsPth) = True Then
                             System.IO.File.Delete(xlsPth)
                         End If
+                        Str.Close()
                         ResetOperation = True
                         Exit Sub
                     End If
@@ -67,6 +69,7 @@ Partial Public Class frmMain
                     If System.IO.File.Exists(xlsPth) = True Then
                         System.IO.File.Delete(xlsPth)
                     End If
+                    Str.Close()
                     ResetOperation = True
                     Exit Sub
                 End If
@@ -153,6 +156,7 @@ Partial Public Class frmMain
                     text.Close() ''' Write to File'
                 End If
             Loop Until line Is Nothing
+            Str.Close()
 
             ' The save happens once here, after every sheet has been filled. It runs only if a
             ' fill routine left Excel or a document open.
@@ -171,12 +175,15 @@ Partial Public Class frmMain
             ''''''''''''''''''''''''Operation End''''''''''''''''''''''''''''''''''''
 
         Catch ex As Exception
-            ' On error, the application closes without saving.
+            ' On error, the application closes without saving, and the next export starts a new one.
             If defExportType = "E" Then
                 If Excel Is Nothing = False Then Excel.Quit()
+                Excel = Nothing
             Else
                 If Not oDoc Is Nothing Then oDoc.Close(True)
+                oDoc = Nothing
             End If
+            If Str IsNot Nothing Then Str.Close()
             If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
                 System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
             End If

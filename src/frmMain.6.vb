@@ -36,6 +36,7 @@ Partial Public Class frmMain
             If defExportType = "E" And (Excel Is Nothing) Then
                 l = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = New Microsoft.Office.Interop.Excel.Application
+                Excel.Quit()
                 Excel = CreateObject("Excel.Application")
                 g = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
@@ -159,13 +160,14 @@ Partial Public Class frmMain
                 q = "A" & mFrmrow
 
                 If defExportType = "E" Then
-                    ' For Kerala and the sales/purchase invoice form, Excel rows are overwritten
-                    ' in place.
-                    If sState <> "KERALA" And formname.ToLower <> "sales_purchase_invoice.xls" Then
+                    ' For Kerala and the sales/purchase invoice form (the workbook's name, after the
+                    ' last "\"), Excel rows are overwritten in place.
+                    If sState <> "KERALA" And Mid(xlsPath, InStrRev(xlsPath, "\") + 1).ToLower <> "sales_purchase_invoice.xls" Then
                         Excel.Range(q).EntireRow.Insert()
                     End If
                 ElseIf defExportType = "O" Then
-                    SheetName.Rows.insertByIndex(mFrmrow, 1)
+                    ' Calc counts rows from 0, so row mFrmrow has index mFrmrow - 1.
+                    SheetName.Rows.insertByIndex(mFrmrow - 1, 1)
                 End If
             Next
 
@@ -179,10 +181,14 @@ Partial Public Class frmMain
             PgAnneX.Visible = False
 
         Catch ex As Exception
+            ' The shared instance is released, so the caller saves nothing through it and the next
+            ' export starts a new one.
             If defExportType = "E" Then
-                Excel.Quit()
+                If Excel IsNot Nothing Then Excel.Quit()
+                Excel = Nothing
             Else
-                oDoc.Close(True)
+                If oDoc IsNot Nothing Then oDoc.Close(True)
+                oDoc = Nothing
             End If
 
             Try

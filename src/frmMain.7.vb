@@ -48,6 +48,7 @@ Partial Public Class frmMain
             If CoMMonVariable.defExportType = "E" And Excel Is Nothing Then
                 m = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = New Microsoft.Office.Interop.Excel.Application
+                Excel.Quit()
                 Excel = CreateObject("Excel.Application")
                 h = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
@@ -233,10 +234,13 @@ Partial Public Class frmMain
             pbMain.Visible = True
             PgAnneX.Visible = False
         Catch ex As Exception
+            ' The shared instance is released, so the next export starts a new one.
             If CoMMonVariable.defExportType = "E" Then
                 Excel.Quit()
+                Excel = Nothing
             Else
                 oDoc.Close(True)
+                oDoc = Nothing
             End If
             Try
                 inistrm.Close()

@@ -36,6 +36,7 @@ Partial Public Class frmMain
             If defExportType = "E" And Excel Is Nothing Then
                 n = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = New Microsoft.Office.Interop.Excel.Application
+                Excel.Quit()
                 Excel = CreateObject("Excel.Application")
                 i = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
@@ -105,7 +106,8 @@ Partial Public Class frmMain
 
             For iLoop = 1 To UBound(oWBcon) - 1
                 ' rowEND becomes the last row of the unbroken run of non-empty cells in column A,
-                ' starting at RowStoreStart.
+                ' starting at RowStoreStart; 0 when that cell is empty.
+                rowEND = 0
                 For row = RowStoreStart To Excelobj(iLoop).Rows.Count - 1
                     If Excelobj(iLoop).Range("A" & row).Value <> Nothing Then
                         rowEND = row

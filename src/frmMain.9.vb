@@ -32,10 +32,12 @@ Partial Public Class frmMain
         Rang = ""
         Str = ""
         cellvl = ""
+        Dim strReader As StreamReader = Nothing
         Try
             CreateExcelObj(conSolVatFolder, shname, stype)
             p = New Microsoft.Office.Interop.Excel.Worksheet
             Excel = New Microsoft.Office.Interop.Excel.Application
+            Excel.Quit()
             Excel = CreateObject("Excel.Application")
             j = Excel.Workbooks.Open(xlsPath)
             Excel.Visible = False
@@ -44,7 +46,7 @@ Partial Public Class frmMain
                 Excel.Visible = False
             End If
             'Open the INI file and iteratively read each line of the INI file
-            Dim strReader As StreamReader = New StreamReader(iniPath)
+            strReader = New StreamReader(iniPath)
             ' The last ReadLine returns Nothing, and Trim turns that into "", so the end of the
             ' file is skipped before the loop ends.
             Do
@@ -97,6 +99,7 @@ Partial Public Class frmMain
             Else
                 oDoc.Close(True)
             End If
+            If strReader IsNot Nothing Then strReader.Close()
             ErrorHandler.WriteErrorLog(exception.Message, True, "frmMain", "ConsolidatedVAT", False, "")
         Finally
             ' Only slots 1 to UBound-1 are quit. With UBound 4, that is slots 1, 2 and 3.
@@ -166,6 +169,7 @@ Partial Public Class frmMain
         If defExportType = "E" And Excel Is Nothing Then
             oWorksheet = New Microsoft.Office.Interop.Excel.Worksheet
             Excel = New Microsoft.Office.Interop.Excel.Application
+            Excel.Quit()
             Excel = CreateObject("Excel.Application")
             oBook = Excel.Workbooks.Open(xlsPath)
             Excel.Visible = False
@@ -262,10 +266,13 @@ Partial Public Class frmMain
                 xWorkBook = Nothing
             End If
         Catch exception As Exception
+            ' The shared instance is released, so the next export starts a new one.
             If defExportType = "E" Then
                 Excel.Quit()
+                Excel = Nothing
             Else
                 oDoc.Close(True)
+                oDoc = Nothing
             End If
             Try
                 strReader.Close()

@@ -139,6 +139,7 @@ Module modApplicationPropertyInit_dotNet
             End If
 
         End If
+        If regKey IsNot Nothing Then regKey.Close()
 
         ' Keys absent from the DEALER section are passed on as empty strings.
         If System.IO.File.Exists(ifile) Then

@@ -192,7 +192,8 @@ Module Program
         res.StatusCode = status
         If status = 503 Then res.StatusDescription = "Server Unavailable"
         res.ContentType = contentType
-        res.ContentLength64 = body.Length
+        ' The zip streams out chunked, with no Content-Length, as a file download from a servlet does.
+        If contentType = "application/zip" Then res.SendChunked = True Else res.ContentLength64 = body.Length
         res.OutputStream.Write(body, 0, body.Length)
         res.Close()
     End Sub
