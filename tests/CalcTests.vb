@@ -51,6 +51,22 @@ Public Class CalcTests
 
     <Fact>
     Public Sub GenerateThroughCalcFillsFormILikeExcel()
+        ' A footer under the annexure's first row: both exporters push it down below the rows.
+        Dim template = Path.Combine(apppath, "Forms", "TAMILNADU", "FORM_I.xls"), saved = File.ReadAllBytes(template)
+        Dim x As New Microsoft.Office.Interop.Excel.Application
+        x.Workbooks.Open(template)
+        x.Sheets("ANNEX").Activate()
+        x.Range("A6").Value = "Total"
+        x.ActiveWorkbook.Save()
+        x.Quit()
+        Try
+            GenerateBoth()
+        Finally
+            File.WriteAllBytes(template, saved)
+        End Try
+    End Sub
+
+    Private Sub GenerateBoth()
         Dim f = OpenMay()
         Generate(f, "E", "FORM_I.xls")
         Dim excelReturn = Dump("FORM_I.xls", "RETURN"), excelAnnex = Dump("FORM_I.xls", "ANNEX")
@@ -67,6 +83,7 @@ Public Class CalcTests
         Assert.Equal({"1 S10501 2100 100 5", "2 S10502 4600 580 14.5", "3 S10503 840 40 5", "4 S10504 600 0 0",
                       "5 S10505 400 0 0", "6 S10506 2100 100 5", "7 S10508 2290 290 14.5", ""},
                      Enumerable.Range(5, 8).Select(Function(r) String.Join(" ", calcAnnex.Where(Function(c) c.Substring(1).StartsWith(r & "=") AndAlso c(0) <> "C"c).Select(Function(c) c.Split("="c)(1)))))
+        Assert.Contains("A13=Total", calcAnnex)
     End Sub
 
     <Fact>

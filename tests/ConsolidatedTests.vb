@@ -27,7 +27,7 @@ Public Class ConsolidatedTests
             Answer(Sub() g.cmdExport.PerformClick())
             Dim made = Path.Combine(sDefPath, Format(run.Item2, "ddMMMyyyy_") & Format(run.Item2.AddMonths(1).AddDays(-1), "ddMMMyyyy") & "_Compid_" & run.Item1)
             Dim name = run.Item1 & Format(run.Item2, "MMM") & ".xls"
-            If run.Item2.Month = 4 Then File.Copy(Path.Combine(made, "FORM_I.xls"), Path.Combine(cvf, "FORM_I", "FORM_I_" & name))
+            File.Copy(Path.Combine(made, "FORM_I.xls"), Path.Combine(cvf, "FORM_I", "FORM_I_" & name))
             File.Copy(Path.Combine(made, "TNSALES.xls"), Path.Combine(cvf, "TNSALES", "TNSALES_" & name))
             DisposeMain()
         Next
@@ -45,17 +45,19 @@ Public Class ConsolidatedTests
         Dim x = CreateObject("Excel.Application")
         x.Workbooks.Open(Path.Combine(outDir, "FORM_I.xls"))
         ' The program reads the workbooks in the folder's listing order (not sorted under Mono).
-        Dim firstIs1 = New DirectoryInfo(Path.Combine(cvf, "FORM_I")).GetFiles()(0).Name = "FORM_I_1Apr.xls"
-        ' Return: VC cells summed over company 1 (x1) and company 2 (x3), the TIN from the first workbook.
+        Dim names = New DirectoryInfo(Path.Combine(cvf, "FORM_I")).GetFiles().Select(Function(i) i.Name).ToList
+        Dim firstIs1 = names.IndexOf("FORM_I_1Apr.xls") < names.IndexOf("FORM_I_2Apr.xls")
+        ' Return: VC cells summed over company 1 (x1) and company 2 (x3, and its empty March), the TIN from the first workbook.
         x.Sheets("RETURN").Activate()
-        Assert.Equal(If(firstIs1, "29123456789", "29987654321"), CStr(x.Range("C3").Value))
+        Assert.Equal(If(names(0) = "FORM_I_1Apr.xls", "29123456789", "29987654321"), CStr(x.Range("C3").Value))
         Assert.Equal({17200.0, 860, 9600, 480, 24000, 3480, 12000, 1740, 2400, 2000, 1200, -2120},
                      {"B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14"}.Select(Function(c) CDbl(x.Range(c).Value)))
-        ' Annexure: each company's seven April sales (company 2's amounts x3), numbered on.
+        ' Annexure: each company's seven April sales (company 2's amounts x3), numbered on; the empty March adds no row.
         x.Sheets("ANNEX").Activate()
         Dim c1 = {"S10401 1050", "S10408 1145"}, c2 = {"S20401 3150", "S20408 3435"}
         Assert.Equal({"1 ", "7 ", "8 ", "14 "}.Zip(If(firstIs1, c1.Concat(c2), c2.Concat(c1)), Function(n, r) n & r),
                      {5, 11, 12, 18}.Select(Function(r) CStr(x.Range("A" & r).Value & " " & x.Range("B" & r).Value & " " & x.Range("D" & r).Value)))
+        Assert.Null(x.Range("A19").Value)
         Assert.Null(x.Range("B19").Value)
         x.Quit()
 

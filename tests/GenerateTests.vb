@@ -79,6 +79,38 @@ Public Class GenerateTests
     End Sub
 
     <Fact>
+    Public Sub FailedExportsLeaveTheButtonsOnAndTheNextExportFillsTheForm()
+        StartAs("RPOS6", "rpos6db", "1", "CONSOLIDATED")
+        UseState("TAMILNADU")
+        Dim f = OpenMain()
+        Tick(f, "FORM_I.xls")
+        ' Files where March's output folders belong: Generate and the consolidated report cannot make them.
+        SetPeriod(f, #3/1/2024#, #3/31/2024#)
+        Dim blocked = {"01Mar2024_31Mar2024_Compid_1", "01Mar2024_31Mar2024"}.Select(Function(n) Path.Combine(apppath, "Monthly_vat", n)).ToArray
+        Array.ForEach(blocked, Sub(b) File.WriteAllText(b, ""))
+        Try
+            For Each button In {f.cmdExport, f.CmdConsolidate}
+                Answer(Sub() button.PerformClick())
+                Assert.True(f.cmdExport.Enabled And f.cmdClose.Enabled And f.cmdVatSettings.Enabled And f.CmdConsolidate.Enabled)
+            Next
+        Finally
+            Array.ForEach(blocked, AddressOf File.Delete)
+        End Try
+
+        ' May's annexure query fails once (a column is missing); the next Generate fills the form.
+        SetPeriod(f, #5/1/2024#, #5/31/2024#)
+        Sql("alter table qryvatsalesdtl rename column slstaxamt to slstaxamt_off")
+        Try
+            Answer(Sub() f.cmdExport.PerformClick())
+        Finally
+            Sql("alter table qryvatsalesdtl rename column slstaxamt_off to slstaxamt")
+        End Try
+        Assert.StartsWith("Successfully Exported!", Answer(Sub() f.cmdExport.PerformClick()).Last)
+        Assert.Equal({"1", "S10501", "2100", "100", "4800", "240"},
+                     Cells(Path.Combine(MayFolder, "FORM_I.xls"), "ANNEX", "A5", "B5", "D5", "E5").Concat(Cells(Path.Combine(MayFolder, "FORM_I.xls"), "RETURN", "D9", "E9")))
+    End Sub
+
+    <Fact>
     Public Sub VatPictureOpensTheOutputFolder()
         Dim f = OpenMonth(4)
         Dim started = Now

@@ -54,6 +54,18 @@ Public Class HqTests
         Assert.True(f.pnldownload.Visible And Not f.pnlhqlogin.Visible)
         Assert.Equal("TAMILNADU", f.cmbvatarea.Text)
         Assert.Equal({"CHENNAI OUTLETS", "MADURAI OUTLETS"}, f.cmbgroup.Items.Cast(Of DataRowView).Select(Function(r) CStr(r("groupname"))))
+
+        ' A proceed that fails (here its table is missing) says so and leaves the choices open.
+        f.cmbgroup.SelectedIndex = 0
+        Sql("alter table HQ_VAT_Download_Dtl rename to hq_vat_download_off")
+        Dim texts As List(Of String)
+        Try
+            texts = Answer(Sub() f.cmdproceed.PerformClick())
+        Finally
+            Sql("alter table hq_vat_download_off rename to HQ_VAT_Download_Dtl")
+        End Try
+        Assert.Contains("hq_vat_download_dtl", Assert.Single(texts).ToLower)
+        Assert.True(f.cmdproceed.Enabled And f.cmbvatarea.Enabled And f.cmbgroup.Enabled And f.cmbhqmonth.Enabled)
     End Sub
 
     <Fact>

@@ -32,7 +32,8 @@ Public Class KarnatakaTests
                       "29000000000|Ravi Kumar|S10404|2024-04-15|300|0|0|300",
                       "29000000000|LUMPSUM |S10405|2024-04-18|200|0|0|200",
                       "29100000008|AB Stores|S10408|2024-04-28|1000|145|0|1145"}, Entries(Path.Combine(dir, "VAT_SAL.xml"), "SaleInvoiceDetails"))
-        Assert.Equal("29123456789", XDocument.Load(Path.Combine(dir, "VAT_SAL.xml")).Root.Element("TinNo").Value)
+        ' The header: the shop's TIN and the month, two digits.
+        Assert.Equal({"29123456789", "04"}, {"TinNo", "Period"}.Select(Function(n) XDocument.Load(Path.Combine(dir, "VAT_SAL.xml")).Root.Element(n).Value))
         ' Local purchases by receipt date; the URD and CST bills are not in it.
         Assert.Equal({"29200000001|Karnataka Pharma Distributors|KPD10401|2024-04-01|2000|100|0|2100",
                       "29200000002|Bangalore Drug House|BDH10402|2024-04-04|4020|580|0|4600",
@@ -71,9 +72,12 @@ Public Class KarnatakaTests
     <Fact>
     Public Sub MeghalayaWritesOneFilePerCstSupplier()
         Dim texts As List(Of String) = Nothing
+        ' An address with "&" stays well-formed XML.
+        StartAs("RPOS6", "rpos6db", "1")
+        Sql("update qryvatpurtna1 set dist_address = 'T Nagar & Co, Chennai' where inv_no = 'CMA10403'")
         Dim dir = Generate("MEGHALAYA", #4/1/2024#, #4/30/2024#, texts, "CST_PURCHASE_XML.xls")
         Assert.Equal({"Chennai Medical Agencies_33300000003.XML", "Kerala Health Supplies_32300000004.XML"}, Directory.GetFiles(dir, "*.XML").Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n))
-        Assert.Equal({"C|33300000003|Chennai Medical Agencies|T Nagar, Chennai|.|CMA10403|05-Apr-2024|1050|3004|PO10403|02/04/2024|R"},
+        Assert.Equal({"C|33300000003|Chennai Medical Agencies|T Nagar & Co, Chennai|.|CMA10403|05-Apr-2024|1050|3004|PO10403|02/04/2024|R"},
                      Entries(Path.Combine(dir, "Chennai Medical Agencies_33300000003.XML"), "invoice"))
         Assert.Equal({"C|32300000004|Kerala Health Supplies|MG Road, Kochi|.|KHS10404|06-Apr-2024|2290|3004|PO10404|03/04/2024|R"},
                      Entries(Path.Combine(dir, "Kerala Health Supplies_32300000004.XML"), "invoice"))

@@ -26,7 +26,8 @@ Public Class OutletTests
 
     ''' <summary>
     ''' DE reads its header from COMPANYMAST 'C1', its rates from TAX and its interstate purchases from QryVatPurBase,
-    ''' and runs the validation procedure; TRAC reads acccompanymaster and QryTaxRates and skips the procedure.
+    ''' and runs the validation procedure; TRAC reads acccompanymaster (its company has no fax number) and QryTaxRates
+    ''' and skips the procedure.
     ''' </summary>
     <Fact>
     Public Sub DeAndTracOutletsFillFormIFromTheirOwnDatabases()

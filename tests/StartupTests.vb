@@ -58,5 +58,22 @@ Public Class StartupTests
             doubleClick.Invoke(view, {New MouseEventArgs(MouseButtons.Left, 2, 10, 5, 0)})
             Assert.All(f.DtGrid.Rows, Sub(r) Assert.Equal(expected, CBool(r.Cells("Select").Value)))
         Next
+
+        ' Setup shows the saved pair, also for a later country whose first state is another one.
+        Dim config = Path.Combine(apppath, "VAT_Config.XML"), original = File.ReadAllText(config)
+        File.WriteAllText(config, original.Replace("<STATE><COUNTRY>AUSTRALIA", "<STATE><COUNTRY>AUSTRALIA</COUNTRY><NAME>VICTORIA</NAME></STATE><STATE><COUNTRY>AUSTRALIA"))
+        Sql("update vat_forms set VF_FORM_NAME = 'NEW SOUTH WALES', VF_COUNTRY = 'AUSTRALIA'")
+        Dim shown As String = Nothing
+        Try
+            Answer(Sub() f.cmdVatSettings.PerformClick(),
+                   onDialog:=Sub(d)
+                                 Dim s = DirectCast(d, VatSettings)
+                                 shown = s.cmbcountry.Text & "|" & s.Cmbstate.Text
+                                 s.Close()
+                             End Sub)
+        Finally
+            File.WriteAllText(config, original)
+        End Try
+        Assert.Equal("AUSTRALIA|NEW SOUTH WALES", shown)
     End Sub
 End Class

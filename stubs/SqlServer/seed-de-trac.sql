@@ -75,11 +75,11 @@ INSERT INTO dedbase1.qryvatpurbase VALUES
 CREATE FUNCTION dedbase1.proc_karnataka_vatvalidation(fromdate text, todate text, status int, is_check int, dbname text)
 RETURNS text LANGUAGE sql AS $$ SELECT rpos6db.proc_karnataka_vatvalidation(fromdate, todate, status, is_check, dbname) $$;
 
--- TRAC: the accounts company master.
+-- TRAC: the accounts company master; the company has no fax number (NULL).
 CREATE TABLE rpostracdb.acccompanymaster (
     companycode int, companyname citext, address1 citext, address2 citext, city citext, vattinno citext,
     telephone citext, faxno citext, pincode citext
 );
 INSERT INTO rpostracdb.acccompanymaster VALUES
     (1, 'Nandi Hills Traders', '7 Station Road', 'Yelahanka', 'Bengaluru', '29\334455667', '080-28561234',
-     '080-28561235', '560064');
+     NULL, '560064');
