@@ -111,6 +111,29 @@ Public Class GenerateTests
     End Sub
 
     <Fact>
+    Public Sub SalesPurchaseInvoiceRowsAreFilledInPlace()
+        ' A sales/purchase invoice form made of FORM_I's annexure, with a line under its ruled rows that must stay put.
+        Dim forms = Path.Combine(apppath, "Forms", "TAMILNADU"), template = Path.Combine(forms, "SALES_PURCHASE_INVOICE.xls")
+        File.Copy(Path.Combine(forms, "FORM_I.xls"), template, True)
+        File.WriteAllLines(Path.ChangeExtension(template, "INI"), File.ReadAllLines(Path.Combine(forms, "FORM_I.INI")).
+            SkipWhile(Function(l) Not l.StartsWith("[[ANNEX")).TakeWhile(Function(l) Not l.StartsWith("[[\ANNEX")).Append("[[\ANNEX]]"))
+        Dim x As New Microsoft.Office.Interop.Excel.Application
+        x.Workbooks.Open(template)
+        x.Sheets("ANNEX").Activate()
+        x.Range("A20").Value = "Signature"
+        x.ActiveWorkbook.Save()
+        x.Quit()
+        Try
+            Dim f = OpenMonth(5, "SALES_PURCHASE_INVOICE.xls")
+            Answer(Sub() f.cmdExport.PerformClick())
+            Assert.Equal({"1", "S10501", "7", "S10508", "Signature"}, Cells(Path.Combine(MayFolder, "SALES_PURCHASE_INVOICE.xls"), "ANNEX", "A5", "B5", "A11", "B11", "A20"))
+        Finally
+            File.Delete(template)
+            File.Delete(Path.ChangeExtension(template, "INI"))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub VatPictureOpensTheOutputFolder()
         Dim f = OpenMonth(4)
         Dim started = Now
