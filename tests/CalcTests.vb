@@ -53,12 +53,7 @@ Public Class CalcTests
     Public Sub GenerateThroughCalcFillsFormILikeExcel()
         ' A footer under the annexure's first row: both exporters push it down below the rows.
         Dim template = Path.Combine(apppath, "Forms", "TAMILNADU", "FORM_I.xls"), saved = File.ReadAllBytes(template)
-        Dim x As New Microsoft.Office.Interop.Excel.Application
-        x.Workbooks.Open(template)
-        x.Sheets("ANNEX").Activate()
-        x.Range("A6").Value = "Total"
-        x.ActiveWorkbook.Save()
-        x.Quit()
+        SetCell(template, "ANNEX", "A6", "Total")
         Try
             GenerateBoth()
         Finally

@@ -117,12 +117,7 @@ Public Class GenerateTests
         File.Copy(Path.Combine(forms, "FORM_I.xls"), template, True)
         File.WriteAllLines(Path.ChangeExtension(template, "INI"), File.ReadAllLines(Path.Combine(forms, "FORM_I.INI")).
             SkipWhile(Function(l) Not l.StartsWith("[[ANNEX")).TakeWhile(Function(l) Not l.StartsWith("[[\ANNEX")).Append("[[\ANNEX]]"))
-        Dim x As New Microsoft.Office.Interop.Excel.Application
-        x.Workbooks.Open(template)
-        x.Sheets("ANNEX").Activate()
-        x.Range("A20").Value = "Signature"
-        x.ActiveWorkbook.Save()
-        x.Quit()
+        SetCell(template, "ANNEX", "A20", "Signature")
         Try
             Dim f = OpenMonth(5, "SALES_PURCHASE_INVOICE.xls")
             Answer(Sub() f.cmdExport.PerformClick())

@@ -88,6 +88,16 @@ Public Module Harness
         Return values
     End Function
 
+    ''' <summary>Writes one cell of a sheet of a workbook and saves it.</summary>
+    Public Sub SetCell(ByVal file As String, ByVal sheet As String, ByVal address As String, ByVal value As Object)
+        Dim x As New Microsoft.Office.Interop.Excel.Application
+        x.Workbooks.Open(file)
+        x.Sheets(sheet).Activate()
+        x.Range(address).Value = value
+        x.ActiveWorkbook.Save()
+        x.Quit()
+    End Sub
+
     ''' <summary>FORM_I's RETURN sheet in the folder: TIN, shop name, the figures per rate, the purchase return and the formula.</summary>
     Public Function FormI(ByVal folder As String) As String()
         Return Cells(Path.Combine(folder, "FORM_I.xls"), "RETURN", "C3", "C4", "B9", "C9", "D9", "E9", "B10", "C10", "D10", "E10", "B11", "D11", "C13", "E14")
