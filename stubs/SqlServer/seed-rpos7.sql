@@ -1,7 +1,7 @@
 -- Stand-in for the POS product's SQL Server database of an RPOS7 outlet and its procedure crosstab_view, written for VATGenerator's calls only.
 -- Plain PostgreSQL, loaded by psql after bootstrap.sql and seed.sql. Schema rpos7db plays the POS database of an
 -- RPOS7 outlet (command line `RPOS7 127.0.0.1,14330 rpos7db secret 1`). For RPOSTYPE 7 the program rebuilds its
--- purchase views on every report run (Functions.3.vb, Functions.2.vb) from the base tables below, with
+-- purchase views on every report run (Functions.PurchaseTax.vb, Functions.PurchaseReturnTax.vb) from the base tables below, with
 -- EXECUTE crosstab_view, DROP VIEW and CREATE VIEW; crosstab_view is at the end (schema public) and, like the
 -- listener's DROP VIEW, keeps dependant views with bootstrap.sql's tds_mark_dependants / tds_recreate_pending.
 -- Same conventions as seed.sql: character columns citext, amounts and rates float8, dates timestamp, ids int;
@@ -55,7 +55,7 @@ END
 $$;
 UPDATE rpos7db.qryvatsalutra2 SET cust_name = regexp_replace(cust_name, '[^A-Za-z0-9 ]', '', 'g');
 
--- Header name for RPOSTYPE 7 (Functions.7.vb: SELECT mc_name From MED_COMPANY where mc_id = '<n>').
+-- Header name for RPOSTYPE 7 (Functions.FormValues.vb: SELECT mc_name From MED_COMPANY where mc_id = '<n>').
 CREATE TABLE rpos7db.med_company (mc_id int, mc_name citext);
 INSERT INTO rpos7db.med_company VALUES (1, 'Sri Lakshmi Medicals');
 

@@ -235,7 +235,7 @@ INSERT INTO rpos6db.qryvatsalesdtl VALUES
 INSERT INTO rpos6db.qryvatsalutra2 VALUES
     ('S10601', '2024-06-10', 1, 95, -5, 'S', 'LOCAL SALES', NULL, 'Ravi Kumar', 'Jayanagar, Bengaluru', 'LOCAL', 'Medicines', 1, 'NO FORM', 2);
 
--- Proc_Karnataka_Vatvalidation, written from its caller (frmMain.4.vb:183-211); the listener passes the RPC's
+-- Proc_Karnataka_Vatvalidation, written from its caller (executeKarnataka, frmMain.Export.vb); the listener passes the RPC's
 -- parameters in this order and returns the result as @result.
 -- Checked are the names and document numbers the Karnataka exports show, for rows dated in the period
 -- (fromdate to todate, whole days), in schema dbname:
@@ -276,6 +276,6 @@ BEGIN
 END
 $$;
 
--- NetTrade: the HQ web service's address (frmMain.13.vb).
+-- NetTrade: the HQ web service's address (frmMain.HqLogin.vb).
 CREATE TABLE nettrade.ftp_settings (ptype citext, url citext, port int, mycustcode citext);
 INSERT INTO nettrade.ftp_settings VALUES ('H', '127.0.0.1', 18080, '101');
