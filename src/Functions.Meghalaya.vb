@@ -8,11 +8,9 @@ Imports System.CodeDom.Compiler
 Partial Public Class Functions
     Dim cmn_xd As New System.Xml.XmlDocument
     Function dummyArray() As Object
-        Dim arrDummy As Object
         ' An upper bound of -1 gives a zero-length array.
-        Dim dummy(-1) As Object ' Changes are made according to your need
-        arrDummy = dummy
-        Return arrDummy
+        Dim dummy(-1) As Object
+        Return dummy
     End Function
     Public Sub writeLog(ByVal rsPrechk As datatable)
         Dim fs As StreamWriter

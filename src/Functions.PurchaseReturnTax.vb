@@ -1,6 +1,6 @@
 Partial Public Class Functions
 
-#Region "Sale Return"
+#Region "Purchase Return"
     ''' <summary>
     ''' Returns the tax on purchase returns plus cancelled purchases between dtpFrom and dtpTo.
     ''' It also appends one vat_values row per tax rate, tagged PRPC, or PRPCMRP when bMrpPur is

@@ -116,7 +116,6 @@ Module amtINwords
                 Rupees = "Ruppees " & Rupees
         End Select
 
-        Rupees = Rupees
         Select Case Paisa
             Case ""
                 Paisa = ""

@@ -17,8 +17,8 @@ Imports Microsoft.VisualBasic.FileIO
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private h As Object
-    Private m As Object
+    Private bulkHqBook As Object
+    Private bulkHqSheet As Object
 
     ''VAT Annexure
     Public Sub CommonVatAnnexureBulkHQ(ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, ByVal formname As String)
@@ -46,11 +46,11 @@ Partial Public Class frmMain
             ''After we finish our document call the same code for open office
 
             If CoMMonVariable.defExportType = "E" And Excel Is Nothing Then
-                m = New Microsoft.Office.Interop.Excel.Worksheet
+                bulkHqSheet = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = New Microsoft.Office.Interop.Excel.Application
                 Excel.Quit()
                 Excel = CreateObject("Excel.Application")
-                h = Excel.Workbooks.Open(xlsPath)
+                bulkHqBook = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
             ElseIf CoMMonVariable.defExportType = "O" Then
                 DocServ = CreateObject("com.sun.star.ServiceManager")
@@ -157,7 +157,7 @@ Partial Public Class frmMain
 
             Dim rPos As String = "A" & fromRow
             Dim rStartPos As String = "A" & (cntR + fromRow) - 1
-            r = "A" & fromRow
+            bulkHqCell = "A" & fromRow
 
             fillStrm = New StreamReader(iniPath)
             Dim rowcnt As Object = 1
@@ -195,7 +195,7 @@ Partial Public Class frmMain
                             ' count per column written.
                             PgAnneX.Value = rowcnt * cntR
 
-                            r = sColName & fromRow
+                            bulkHqCell = sColName & fromRow
                             For colpos = 0 To ((rsCom.Columns.Count) - 1)
                                 ''If the data for the row is determined to be static (INC), then
                                 ''simple couter is used to produces the data, orelse column names

@@ -4,14 +4,14 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     'Written for the Export Excel
-    Private g As Object
-    Private l As Object
-    Private q As String
+    Private annexureBook As Object
+    Private annexureSheet As Object
+    Private annexureCell As String
 
     Public Sub CommonVatAnnexureNONHQ(ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, ByVal formname As String)
         Dim reader As StreamReader
-        Dim stearLine As StreamReader
-        Dim SheetName As Object
+        Dim mappingReader As StreamReader
+        Dim xSheet As Object
         Dim dt As New DataTable
         Dim ln As String
         Dim Query As String
@@ -23,35 +23,35 @@ Partial Public Class frmMain
         Dim i As Integer
         Dim j As Object
         Dim mvalue As Object
-        Dim MARYCD As Object = Nothing
-        Dim UNIMGR As Object
+        Dim oServiceManager As Object = Nothing
+        Dim oDesktop As Object
         Dim arra(100) As String
         Dim arrb(100) As String
         Dim k As Object
-        Dim xDoc As String
+        Dim oURL As String
 
         Try
             ' Excel is started and the workbook opened only while no instance is held; later calls
             ' reuse it.
             If defExportType = "E" And (Excel Is Nothing) Then
-                l = New Microsoft.Office.Interop.Excel.Worksheet
+                annexureSheet = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = New Microsoft.Office.Interop.Excel.Application
                 Excel.Quit()
                 Excel = CreateObject("Excel.Application")
-                g = Excel.Workbooks.Open(xlsPath)
+                annexureBook = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
             ElseIf defExportType = "O" Then
-                MARYCD = CreateObject("com.sun.star.ServiceManager")
-                UNIMGR = MARYCD.CreateInstance("com.sun.star.frame.Desktop")
-                xDoc = ConvertToUrl(xlsPath)
-                oDoc = UNIMGR.loadComponentFromURL(xDoc, "_default", 0, dummyArray())
+                oServiceManager = CreateObject("com.sun.star.ServiceManager")
+                oDesktop = oServiceManager.CreateInstance("com.sun.star.frame.Desktop")
+                oURL = ConvertToUrl(xlsPath)
+                oDoc = oDesktop.loadComponentFromURL(oURL, "_default", 0, dummyArray())
                 oDoc.getCurrentController().getFrame().getContainerWindow().setVisible(False)
             End If
             If defExportType = "E" Then
                 Excel.Sheets(shname).Activate()
                 Excel.Visible = False
             ElseIf defExportType = "O" Then
-                SheetName = oDoc.getSheets().getByName(shname)
+                xSheet = oDoc.getSheets().getByName(shname)
             End If
             If My.Computer.FileSystem.FileExists(apppath & "\FormValues.xml") Then
                 cmn_xd.XmlResolver = Nothing
@@ -87,10 +87,10 @@ Partial Public Class frmMain
             Else
                 querystring = Replace(querystring, "<<COMPID>>", "")
             End If
-            stearLine = New StreamReader(iniPath)
+            mappingReader = New StreamReader(iniPath)
             k = 1
             Do
-                ln = stearLine.ReadLine()
+                ln = mappingReader.ReadLine()
                 If Trim(ln) <> "" Then
                     ' A mapping line holds the cell column after "##" and the data field after
                     ' "$$"; k counts mapping lines from 1, up to 100.
@@ -112,7 +112,7 @@ Partial Public Class frmMain
                     End If
                 End If
             Loop While Not ln Is Nothing
-            stearLine.Close()
+            mappingReader.Close()
 
             dt = SQLCONN.GetDataTable(querystring, Nothing)
 
@@ -130,7 +130,7 @@ Partial Public Class frmMain
                 For j = 1 To k - 1
                     ' Cell address is the column letters plus the current row, e.g. "C" and 12
                     ' give "C12".
-                    q = arra(j) & mFrmrow
+                    annexureCell = arra(j) & mFrmrow
 
                     If arrb(j) = "INC" Then
                         ' Serial number from the start row: with start row 5, the record written
@@ -140,16 +140,16 @@ Partial Public Class frmMain
                         mvalue = dt.Rows(i)(arrb(j))
                     End If
                     If defExportType = "E" Then
-                        Excel.Range(q).Value = mvalue
+                        Excel.Range(annexureCell).Value = mvalue
 
                     ElseIf defExportType = "O" Then
 
                         ' Numbers go in through SetValue so the cell stays numeric; a null field
                         ' is written as an empty string.
                         If IsNumeric(mvalue) Then
-                            SheetName.getCellRangeByName(q).SetValue(mvalue)
+                            xSheet.getCellRangeByName(annexureCell).SetValue(mvalue)
                         Else
-                            SheetName.getCellRangeByName(q).setString(IIf(IsDBNull(mvalue), "", mvalue))
+                            xSheet.getCellRangeByName(annexureCell).setString(IIf(IsDBNull(mvalue), "", mvalue))
                         End If
 
                     End If
@@ -157,17 +157,17 @@ Partial Public Class frmMain
                 ' Each record is written on the next row, and a row is inserted below it so the
                 ' template rows further down are pushed down.
                 mFrmrow = mFrmrow + 1
-                q = "A" & mFrmrow
+                annexureCell = "A" & mFrmrow
 
                 If defExportType = "E" Then
                     ' For Kerala and the sales/purchase invoice form (the workbook's name, after the
                     ' last "\"), Excel rows are overwritten in place.
                     If sState <> "KERALA" And Mid(xlsPath, InStrRev(xlsPath, "\") + 1).ToLower <> "sales_purchase_invoice.xls" Then
-                        Excel.Range(q).EntireRow.Insert()
+                        Excel.Range(annexureCell).EntireRow.Insert()
                     End If
                 ElseIf defExportType = "O" Then
                     ' Calc counts rows from 0, so row mFrmrow has index mFrmrow - 1.
-                    SheetName.Rows.insertByIndex(mFrmrow - 1, 1)
+                    xSheet.Rows.insertByIndex(mFrmrow - 1, 1)
                 End If
             Next
 
@@ -175,7 +175,7 @@ Partial Public Class frmMain
                 Excel.ActiveWorkbook.Save()
             ElseIf defExportType = "O" Then
                 oDoc.store()
-                SheetName = Nothing
+                xSheet = Nothing
             End If
             pbMain.Visible = True
             PgAnneX.Visible = False
@@ -193,7 +193,7 @@ Partial Public Class frmMain
 
             Try
                 reader.Close()
-                stearLine.Close()
+                mappingReader.Close()
                 reader = Nothing
             Catch exp As Exception
             End Try

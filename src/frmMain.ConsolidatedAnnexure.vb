@@ -5,15 +5,15 @@ Imports Microsoft.VisualBasic.FileIO
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Dim i
-    Dim t As String
+    Dim consolidatedAnnexureBook
+    Dim consolidatedAnnexureCell As String
 
     ''' <summary>
     ''' Appends the data rows of every workbook in conSolVatFolder to sheet shname of the target
     ''' workbook at xlsPath, using the column mapping in iniPath.
     ''' </summary>
     Public Sub ConsolidatedVatAnnexure(ByVal conSolVatFolder As String, ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, Optional ByVal sType As String = "")
-        Dim QURARY As String = ""
+        Dim QUERY As String = ""
         Dim Final_str() As String
         Dim QUERY_FLD(100) As String
         Dim action_type(100) As String
@@ -21,10 +21,10 @@ Partial Public Class frmMain
         Dim conVAT As New DataTable
         Dim rowEND, row As Long
         Dim Value As Object
-        Dim Ans As String
+        Dim oURL As String
         Dim iLoop As Integer
-        Dim xlsCode As Object
-        Dim document As Object, oDesktop As Object
+        Dim xSheet As Object
+        Dim oDesktop As Object, oServiceManager As Object
         Dim ReadINI As StreamReader
         Dim Line As String
         Try
@@ -34,17 +34,17 @@ Partial Public Class frmMain
             If sType = "EF" Then Excel = Nothing
 
             If defExportType = "E" And Excel Is Nothing Then
-                n = New Microsoft.Office.Interop.Excel.Worksheet
+                consolidatedAnnexureSheet = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = New Microsoft.Office.Interop.Excel.Application
                 Excel.Quit()
                 Excel = CreateObject("Excel.Application")
-                i = Excel.Workbooks.Open(xlsPath)
+                consolidatedAnnexureBook = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
-            ElseIf defExportType = "O" And oDesktop Is Nothing Then
-                oDesktop = CreateObject("com.sun.star.ServiceManager")
-                document = oDesktop.CreateInstance("com.sun.star.frame.Desktop")
-                Ans = ConvertToUrl(xlsPath)
-                oDoc = document.loadComponentFromURL(Ans, "_default", 0, dummyArray())
+            ElseIf defExportType = "O" And oServiceManager Is Nothing Then
+                oServiceManager = CreateObject("com.sun.star.ServiceManager")
+                oDesktop = oServiceManager.CreateInstance("com.sun.star.frame.Desktop")
+                oURL = ConvertToUrl(xlsPath)
+                oDoc = oDesktop.loadComponentFromURL(oURL, "_default", 0, dummyArray())
                 oDoc.getCurrentController().getFrame().getContainerWindow.setVisible(False)
             End If
             ReadINI = New StreamReader(iniPath)
@@ -54,7 +54,7 @@ Partial Public Class frmMain
                 ' the end of the file ends the loop here.
                 If Trim(Line) = "" Then Continue Do
                 If InStr(Line, "<QUERY>") Then
-                    QURARY = Replace(Line, "<QUERY>", "")
+                    QUERY = Replace(Line, "<QUERY>", "")
                 End If
                 If InStr(Line, "<START>") Then
                     rowstart = Replace(Line, "<START>", "")
@@ -69,10 +69,10 @@ Partial Public Class frmMain
                 Excel.Sheets(shname).Activate()
                 Excel.Visible = False
             ElseIf defExportType = "O" Then
-                xlsCode = oDoc.getSheets().getByName(shname)
+                xSheet = oDoc.getSheets().getByName(shname)
             End If
             ReadINI.Close()
-            If Trim(QURARY) = "" Then
+            If Trim(QUERY) = "" Then
                 '--------------- GENERATE XL WITH ONLY HEADER --------------------------
 
                 Excel.Quit()
@@ -134,7 +134,7 @@ Partial Public Class frmMain
                 For row = RowStoreStart To rowEND
                     My.Application.DoEvents()
                     For fld = 1 To k - 1
-                        t = QUERY_FLD(fld) & row
+                        consolidatedAnnexureCell = QUERY_FLD(fld) & row
 
                         If action_type(fld) = "INC" Then
                             ' INC columns get a serial number that continues across all source
@@ -142,7 +142,7 @@ Partial Public Class frmMain
                             ' written at 7 gets 3.
                             Value = (rowstart - RowStoreStart) + 1
                         Else
-                            Value = Excelobj(iLoop).Range(t).Value
+                            Value = Excelobj(iLoop).Range(consolidatedAnnexureCell).Value
                         End If
 
 
@@ -152,22 +152,22 @@ Partial Public Class frmMain
                         ElseIf defExportType = "O" Then
 
                             If IsNumeric(Value) Then
-                                xlsCode.getCellRangeByName(t).SetValue(Value)
+                                xSheet.getCellRangeByName(consolidatedAnnexureCell).SetValue(Value)
                             Else
-                                xlsCode.getCellRangeByName(t).setString(IIf(IsDBNull(Value), "", Value))
+                                xSheet.getCellRangeByName(consolidatedAnnexureCell).setString(IIf(IsDBNull(Value), "", Value))
                             End If
                         End If
                     Next
                     rowstart = rowstart + 1
 
-                    t = "A" & rowstart
+                    consolidatedAnnexureCell = "A" & rowstart
 
                     If defExportType = "E" Then
                         ' A blank row is inserted below each written row, so rows under the target
                         ' block are pushed down, not overwritten.
-                        Excel.Range(t).EntireRow.Insert()
+                        Excel.Range(consolidatedAnnexureCell).EntireRow.Insert()
                     ElseIf defExportType = "O" Then
-                        xlsCode.Rows.insertByIndex(rowstart, 1)
+                        xSheet.Rows.insertByIndex(rowstart, 1)
                     End If
                 Next
             Next
@@ -180,7 +180,7 @@ Partial Public Class frmMain
                 '------- to store the value while open
                 oDoc.store()
                 oDoc.Close(True)
-                xlsCode = Nothing
+                xSheet = Nothing
                 oDoc = Nothing
             End If
             pbMain.Visible = True

@@ -54,7 +54,7 @@ Partial Public Class frmMain
         e.CurrentWorksheet.Workbook.Worksheets(0).Name = CoMMonVariable.StName
     End Sub
 
-    Private Sub PictureBox1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVat.Click
+    Private Sub picVat_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVat.Click
         If is_hq = True Then
             ' The folder is created first so explorer opens it rather than a default location.
             If System.IO.Directory.Exists(sDefPath & "\HQ") = False Then
@@ -73,7 +73,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub PictureBox2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picWebSite.Click
+    Private Sub picWebSite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picWebSite.Click
         Dim xmldoc As New XmlDocument
         Dim nd As XmlNode
         Dim ndlist As XmlNodeList
@@ -98,7 +98,7 @@ Partial Public Class frmMain
                 Next
             End If
         Catch ex As Exception
-            WriteErrorLog(ex.Message, True, "frmMain", "PictureBox2_Click", False, "")
+            WriteErrorLog(ex.Message, True, "frmMain", "picWebSite_Click", False, "")
         End Try
 
     End Sub
@@ -188,7 +188,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub UltraButton1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdConsolidate.Click
+    Private Sub CmdConsolidate_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdConsolidate.Click
         ResetOperation = False
         Dim objsd As New Functions
         Dim iTmplPath As String = ""
@@ -276,7 +276,7 @@ Partial Public Class frmMain
                 CmdConsolidate.Enabled = True
                 cmdVatSettings.Enabled = True
             Else
-                WriteErrorLog(ex.Message, True, "frmMain", "UltraButton1_Click", False, "")
+                WriteErrorLog(ex.Message, True, "frmMain", "CmdConsolidate_Click", False, "")
                 pbMain.Value = 0
                 cmdExport.Enabled = True
                 cmdClose.Enabled = True
@@ -297,7 +297,7 @@ Partial Public Class frmMain
         Dim unionQry As String = ""
         Dim di As DirectoryInfo
         Dim fi As FileInfo()
-        Dim drive As FileInfo
+        Dim sourceFile As FileInfo
         Dim iCount As Integer
         Dim sSheet As StreamReader ' Add a stream to read the file.
         Dim sTemp As String = "" ' Holds the line just read.
@@ -324,7 +324,7 @@ Partial Public Class frmMain
         ' Every file in the folder is imported, whatever its extension.
         fi = di.GetFiles()
         'Iterate through the array of files
-        For Each drive In fi
+        For Each sourceFile In fi
             'Get the index
             iCount = iCount + 1
             TempTable = "Temp_Annexture_" & iCount
@@ -332,7 +332,7 @@ Partial Public Class frmMain
             SQLCONN.ExecuteQry("IF EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID('" & TempTable & "') AND type in ('U')) DROP TABLE " & TempTable & "", True, Nothing, 30000)
             ' Wait is True with timeout -1, so each file is fully imported before the next temp
             ' table is created.
-            Shell(My.Application.Info.DirectoryPath & "\AP_Pur_imp.exe " & PRODUCT_NAME & " " & dbname & " """ & drive.FullName & """ " & StName & " " & TempTable, AppWinStyle.Hide, True, -1)
+            Shell(My.Application.Info.DirectoryPath & "\AP_Pur_imp.exe " & PRODUCT_NAME & " " & dbname & " """ & sourceFile.FullName & """ " & StName & " " & TempTable, AppWinStyle.Hide, True, -1)
             ' Union all needs every temp table to have the same column layout. The separator is
             ' added only from the second file on.
             unionQry = unionQry & IIf(iCount <> 1, " union all ", "") & " select * from " & TempTable

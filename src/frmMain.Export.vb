@@ -9,8 +9,8 @@ Imports Newtonsoft.Json
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private n As Object
-    Private r As String
+    Private consolidatedAnnexureSheet As Object
+    Private bulkHqCell As String
 
     ''' <summary>
     ''' Column 0 is the selection checkbox. Columns 1 and 2 are display-only.
@@ -42,7 +42,7 @@ Partial Public Class frmMain
         dtTo = dtpTo.Value
         Dim result As String
         Dim arraycheck() As String
-        Dim opp As Integer
+        Dim statecode As Integer
         Dim strDirectory As String = ""
         StrState = sState
         cmdExport.Enabled = False
@@ -58,25 +58,24 @@ Partial Public Class frmMain
             isBasedOnInvDateEnabled = SQLCONN.GetValueFromTbl("SELECT msqm_tran_slno FROM " & basedbname & "..Med_SEQ_MAST WHERE msqm_tran_type = 'VRINVBASED'", True)
             obj.DynamicGroupValuesToForm(dtpFrom.Value, dtpTo.Value, "PRINTER")
             pbMain.Value = pbMain.Value + 1
-            ' opp is sent as @status: 1 for Karnataka, Tamil Nadu and Goa, 0 for every other
+            ' statecode is sent as @status: 1 for Karnataka, Tamil Nadu and Goa, 0 for every other
             ' state.
             If (sState = "KARNATAKA") Or (sState = "TAMILNADU") Or (sState = "GOA") Then
-                opp = 1
+                statecode = 1
             Else
-                opp = 0
+                statecode = 0
             End If
             ' Products 6 and 7 skip the procedure's checking and cleaning step.
             If PRODUCTCODE <> 6 And PRODUCTCODE <> 7 Then
-                dbname = dbname
                 Using cmd = SQLCONN.getCommand()
                     ' The first call passes is_check = 1. A result of "SUCCESS@1" means special
                     ' characters were found and the user is asked before they are removed.
-                    result = executeKarnataka(cmd, 1, opp)
+                    result = executeKarnataka(cmd, 1, statecode)
                     arraycheck = result.Split("@")
                     If arraycheck(0) <> "SUCCESS" Then
                         MsgBox("Error occurred: Procedure Failed." & vbNewLine & result & ". ")
                         Me.Close()
-                    ElseIf result.ToString.Contains("@") Then
+                    ElseIf result.Contains("@") Then
                         ' arraycheck(1) only exists when the result holds "@", which the ElseIf
                         ' above ensures.
                         If arraycheck(0) = "SUCCESS" And arraycheck(1) = 1 Then
@@ -86,7 +85,7 @@ Partial Public Class frmMain
                                 ' The second call passes is_check = 0, which removes the
                                 ' characters. The same command can be reused because
                                 ' executeKarnataka clears its parameters.
-                                result = executeKarnataka(cmd, 0, opp)
+                                result = executeKarnataka(cmd, 0, statecode)
                                 arraycheck = result.Split("@")
                                 If arraycheck(0) <> "SUCCESS" Then
                                     MsgBox("Error occurred: Procedure Failed." & vbNewLine & result & ". ")
@@ -184,16 +183,16 @@ Partial Public Class frmMain
         End Try
 
     End Sub
-    Public Function executeKarnataka(ByVal cmd As SqlCommand, ByVal op As Integer, ByVal statecode As Integer) As String
+    Public Function executeKarnataka(ByVal cmd As SqlCommand, ByVal isCheck As Integer, ByVal statecode As Integer) As String
         Try
             Dim err_msg As String
             cmd.CommandTimeout = 1000
             cmd.CommandText = "Proc_Karnataka_Vatvalidation"
             cmd.CommandType = System.Data.CommandType.StoredProcedure
-            cmd.Parameters.Add("@FromDate", SqlDbType.VarChar, 20, 1).Value = Convert.ToString(Format(dtFrom, "yyyy-MM-dd"))
-            cmd.Parameters.Add("@ToDate", SqlDbType.VarChar, 20, 1).Value = Convert.ToString(Format(dtTo, "yyyy-MM-dd"))
+            cmd.Parameters.Add("@FromDate", SqlDbType.VarChar, 20, 1).Value = Format(dtFrom, "yyyy-MM-dd")
+            cmd.Parameters.Add("@ToDate", SqlDbType.VarChar, 20, 1).Value = Format(dtTo, "yyyy-MM-dd")
             cmd.Parameters.Add("@status", SqlDbType.Int, 1, 1).Value = statecode
-            cmd.Parameters.Add("@is_check", SqlDbType.Int, 1, 1).Value = op
+            cmd.Parameters.Add("@is_check", SqlDbType.Int, 1, 1).Value = isCheck
             cmd.Parameters.Add("@DBName", SqlDbType.VarChar, 50, 1).Value = dbname
             cmd.Parameters.Add("@result", SqlDbType.VarChar, 500)
             cmd.Parameters("@result").Direction = Data.ParameterDirection.Output
@@ -214,7 +213,7 @@ Partial Public Class frmMain
             Throw ex
         End Try
     End Function
-    Public Function executeKarnataka(ByVal cmd As OleDbCommand, ByVal op As Integer, ByVal statecode As Integer) As String
+    Public Function executeKarnataka(ByVal cmd As OleDbCommand, ByVal isCheck As Integer, ByVal statecode As Integer) As String
         Try
             Dim err_msg As String
             If cmd.Connection.State <> ConnectionState.Open Then cmd.Connection.Open()
@@ -222,11 +221,11 @@ Partial Public Class frmMain
             cmd.CommandTimeout = 100
             cmd.CommandText = "Proc_Karnataka_Vatvalidation"
             cmd.CommandType = System.Data.CommandType.StoredProcedure
-            cmd.Parameters.Add("@FromDate", OleDbType.VarChar, 20, 1).Value = Convert.ToString(Format(dtFrom, "yyyy-MM-dd"))
-            cmd.Parameters.Add("@ToDate", OleDbType.VarChar, 20, 1).Value = Convert.ToString(Format(dtTo, "yyyy-MM-dd"))
+            cmd.Parameters.Add("@FromDate", OleDbType.VarChar, 20, 1).Value = Format(dtFrom, "yyyy-MM-dd")
+            cmd.Parameters.Add("@ToDate", OleDbType.VarChar, 20, 1).Value = Format(dtTo, "yyyy-MM-dd")
             cmd.Parameters.Add("@status", OleDbType.Integer, 1, 1).Value = statecode
             cmd.Parameters.Add("@DBName", OleDbType.VarChar, 50, 1).Value = dbname
-            cmd.Parameters.Add("@is_check", OleDbType.Integer, 1, 1).Value = op
+            cmd.Parameters.Add("@is_check", OleDbType.Integer, 1, 1).Value = isCheck
             cmd.Parameters.Add("@result", OleDbType.VarChar, 1000)
             cmd.Parameters("@result").Direction = Data.ParameterDirection.Output
 

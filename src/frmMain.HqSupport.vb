@@ -12,7 +12,7 @@ Partial Public Class frmMain
 
 #Region "functions"
 
-#Region "Encrypt and Decrypt function"
+#Region "Unzip"
     ''' <summary>
     ''' Reads the archive before touching the extraction folder, so an unreadable archive leaves
     ''' existing files in place. Any failure is logged and returns False instead of throwing.
@@ -37,8 +37,7 @@ Partial Public Class frmMain
         End Try
     End Function
 
-#Region "from date and to date restriction added for TAX419Q2402"
-    'from date and to date restriction added for TAX419Q2402
+#Region "from date and to date restriction"
     Private Sub dtphqfrom_ValueChanged(sender As Object, e As EventArgs) Handles dtphqfrom.ValueChanged
         ' Raising the end picker's minimum stops the end date falling before the start date. If
         ' the end date is already earlier, the picker moves it up to the start date, and its

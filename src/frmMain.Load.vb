@@ -8,7 +8,7 @@ Imports System.Runtime.InteropServices
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim dtproduct As DataTable
         Dim iLoop As Integer
@@ -415,7 +415,7 @@ Partial Public Class frmMain
         Dim U As Infragistics.Win.UltraWinGrid.UltraGridRow
         For Each U In DtGrid.Rows
             ' This only ever enables export; unticking every row leaves it enabled.
-            If U.Cells("Select").Value = CBool(True) Then
+            If U.Cells("Select").Value = True Then
                 cmdExport.Enabled = True
                 Exit For
             End If

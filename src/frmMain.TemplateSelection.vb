@@ -13,8 +13,8 @@ Partial Public Class frmMain
     Public Sub Templateselection(ByVal xlsPth As String, ByVal iniPath As String, ByVal ExpType As String, ByVal onlyPath As String, Optional ByVal Isconsolidated As Boolean = False, Optional ByVal strFormName As String = "")
         ' Declared outside Try so that Catch can remove the current sheet's temporary INI and log
         ' the sheet ID.
-        Dim Sheeticdn As String = ""
-        Dim Str As IO.StreamReader = Nothing
+        Dim SheetId As String = ""
+        Dim iniReader As IO.StreamReader = Nothing
         Try
 
             Dim flag As Boolean
@@ -24,16 +24,16 @@ Partial Public Class frmMain
             Dim splittxt
             Dim ExpectVat As String
 
-            Str = New IO.StreamReader(iniPath)
+            iniReader = New IO.StreamReader(iniPath)
             Do
-                line = Str.ReadLine()
+                line = iniReader.ReadLine()
                 ' A section opens with a "[[id~~type]]" or "[[id~~type~~E|O]]" line and closes
                 ' with "[[\id". Lines starting "[[\" are never headers.
                 If ((InStr(line, "[[") <> 0) And InStr(line, "[[\") = 0) Then
                     ' For example, "[[S1~~A~~E]]" gives S1, A and E. A header without "~~" has no
                     ' second field, so it throws and goes to Catch.
                     splittxt = Split(Replace(Replace((line), "]]", ""), "[[", ""), "~~")
-                    Sheeticdn = splittxt(0) 'sheet ID
+                    SheetId = splittxt(0) 'sheet ID
                     usingtemplt = splittxt(1) 'either 'A' or 'F'
                     ' The export field is optional. ExpectVat is never cleared, so a header
                     ' without it keeps the value from an earlier header.
@@ -49,7 +49,7 @@ Partial Public Class frmMain
                         If System.IO.File.Exists(xlsPth) = True Then
                             System.IO.File.Delete(xlsPth)
                         End If
-                        Str.Close()
+                        iniReader.Close()
                         ResetOperation = True
                         Exit Sub
                     ElseIf (ExpectVat = "O" And defExportType = "E") Then
@@ -57,7 +57,7 @@ Partial Public Class frmMain
                         If System.IO.File.Exists(xlsPth) = True Then
                             System.IO.File.Delete(xlsPth)
                         End If
-                        Str.Close()
+                        iniReader.Close()
                         ResetOperation = True
                         Exit Sub
                     End If
@@ -69,7 +69,7 @@ Partial Public Class frmMain
                     If System.IO.File.Exists(xlsPth) = True Then
                         System.IO.File.Delete(xlsPth)
                     End If
-                    Str.Close()
+                    iniReader.Close()
                     ResetOperation = True
                     Exit Sub
                 End If
@@ -77,20 +77,20 @@ Partial Public Class frmMain
                 ' flag is True only between a sheet's opening and closing lines.
                 If flag = False Then ''''' Set in while loop '''''''
 
-                    If InStr(line, "[[" & Sheeticdn) <> 0 Then ''''' Main Sheet ID '''''''
+                    If InStr(line, "[[" & SheetId) <> 0 Then ''''' Main Sheet ID '''''''
                         flag = True
                     End If
 
                 ElseIf flag = True Then
 
-                    If InStr(line, "[[\" & Sheeticdn) <> 0 Then ''''' Main Sheet ID '''''''
+                    If InStr(line, "[[\" & SheetId) <> 0 Then ''''' Main Sheet ID '''''''
                         flag = False
                         If usingtemplt = "F" Then
                             If Isconsolidated = False Then
-                                CommonVatReport(xlsPth, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", ExpType, Sheeticdn, iniPath)
+                                CommonVatReport(xlsPth, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", ExpType, SheetId, iniPath)
                             Else
                                 If System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strFormName) Then
-                                    ConsolidatedVAT(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strFormName & "\", xlsPth, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", ExpType, Sheeticdn, usingtemplt)
+                                    ConsolidatedVAT(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strFormName & "\", xlsPth, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", ExpType, SheetId, usingtemplt)
                                 End If
 
                             End If
@@ -99,49 +99,49 @@ Partial Public Class frmMain
                             ' The writer below appends, so the temporary INI is deleted after each
                             ' dispatch to start the next section empty. It is deleted even when a
                             ' consolidated folder is missing and nothing was filled.
-                            If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
-                                System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
+                            If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI") = True Then
+                                System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI")
                             End If
                         ElseIf usingtemplt = "A" Then
                             If Isconsolidated = False Then
                                 If is_hq = True Then
-                                    CommonVatAnnexureBulkHQ(xlsPth, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", ExpType, Sheeticdn, iniPath)
+                                    CommonVatAnnexureBulkHQ(xlsPth, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", ExpType, SheetId, iniPath)
                                 Else
-                                    CommonVatAnnexureNONHQ(xlsPth, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", ExpType, Sheeticdn, iniPath)
+                                    CommonVatAnnexureNONHQ(xlsPth, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", ExpType, SheetId, iniPath)
                                 End If
 
 
-                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
-                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
+                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI") = True Then
+                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI")
                                 End If
                             Else
                                 If System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strFormName) Then
-                                    ConsolidatedVatAnnexure(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strFormName & "\", xlsPth, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", ExpType, Sheeticdn, usingtemplt)
+                                    ConsolidatedVatAnnexure(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strFormName & "\", xlsPth, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", ExpType, SheetId, usingtemplt)
                                 End If
 
-                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
-                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
+                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI") = True Then
+                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI")
                                 End If
                             End If
 
 
                         ElseIf usingtemplt = "EF" Then
                             If Isconsolidated = False Then
-                                VatAnnexure(onlyPath, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", Sheeticdn, iniPath)
+                                VatAnnexure(onlyPath, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", SheetId, iniPath)
 
 
-                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
-                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
+                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI") = True Then
+                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI")
                                 End If
                             Else
                                 ' Consolidated e-filing looks up its folder by sheet ID, not
                                 ' strFormName, and writes to onlyPath\<id>.xls instead of xlsPth.
-                                If System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & Sheeticdn) Then
-                                    consolidatedEFilling(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & Sheeticdn & "\", onlyPath & "\" & Sheeticdn, apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", Sheeticdn, ExpType)
+                                If System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & SheetId) Then
+                                    consolidatedEFilling(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & SheetId & "\", onlyPath & "\" & SheetId, apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", SheetId, ExpType)
                                 End If
 
-                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
-                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
+                                If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI") = True Then
+                                    System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI")
                                 End If
                             End If
                         End If
@@ -149,14 +149,14 @@ Partial Public Class frmMain
                 End If
                 ' The opening and closing marker lines are left out; only the body reaches the
                 ' sheet's INI.
-                If flag = True And InStr(line, "[[" & Sheeticdn) = 0 And InStr(line, "[[\" & Sheeticdn) = 0 Then
+                If flag = True And InStr(line, "[[" & SheetId) = 0 And InStr(line, "[[\" & SheetId) = 0 Then
                     ' The same ".INI" name as the readers and the deletes use.
-                    Dim text As New System.IO.StreamWriter(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI", True)
+                    Dim text As New System.IO.StreamWriter(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI", True)
                     text.WriteLine(line)
                     text.Close() ''' Write to File'
                 End If
             Loop Until line Is Nothing
-            Str.Close()
+            iniReader.Close()
 
             ' The save happens once here, after every sheet has been filled. It runs only if a
             ' fill routine left Excel or a document open.
@@ -169,7 +169,6 @@ Partial Public Class frmMain
 
                 oDoc.store()
                 oDoc.Close(True)
-                Dim ec = CType(Nothing, Object)
                 oDoc = Nothing
             End If
             ''''''''''''''''''''''''Operation End''''''''''''''''''''''''''''''''''''
@@ -183,11 +182,11 @@ Partial Public Class frmMain
                 If Not oDoc Is Nothing Then oDoc.Close(True)
                 oDoc = Nothing
             End If
-            If Str IsNot Nothing Then Str.Close()
-            If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI") = True Then
-                System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & Sheeticdn & ".INI")
+            If iniReader IsNot Nothing Then iniReader.Close()
+            If System.IO.File.Exists(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI") = True Then
+                System.IO.File.Delete(apppath & "\Forms\" & StrState & "\" & SheetId & ".INI")
             End If
-            WriteErrorLog(ex.Message & vbNewLine & iniPath & " " & "\" & " " & Sheeticdn, True, "frmMain", "Templateselection", False, "")
+            WriteErrorLog(ex.Message & vbNewLine & iniPath & " " & "\" & " " & SheetId, True, "frmMain", "Templateselection", False, "")
         End Try
     End Sub
 End Class

@@ -15,8 +15,8 @@ Imports Newtonsoft.Json
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private j As Object
-    Private p As Object
+    Private consolidatedVatBook As Object
+    Private consolidatedVatSheet As Object
 
 
     ''' <summary>
@@ -26,7 +26,7 @@ Partial Public Class frmMain
     ''' </summary>
     Sub ConsolidatedVAT(ByVal conSolVatFolder As String, ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, Optional ByVal stype As String = "")
         Dim inLine As String
-        Dim tokens(), e(), a() As Object
+        Dim tokens(), valueTokens(), typeTokens() As Object
         Dim Rang, Str, cellvl As String
         Dim itmp As Integer
         Rang = ""
@@ -35,11 +35,11 @@ Partial Public Class frmMain
         Dim strReader As StreamReader = Nothing
         Try
             CreateExcelObj(conSolVatFolder, shname, stype)
-            p = New Microsoft.Office.Interop.Excel.Worksheet
+            consolidatedVatSheet = New Microsoft.Office.Interop.Excel.Worksheet
             Excel = New Microsoft.Office.Interop.Excel.Application
             Excel.Quit()
             Excel = CreateObject("Excel.Application")
-            j = Excel.Workbooks.Open(xlsPath)
+            consolidatedVatBook = Excel.Workbooks.Open(xlsPath)
             Excel.Visible = False
             If defExportType = "E" Then
                 Excel.Sheets(shname).Activate()
@@ -56,18 +56,18 @@ Partial Public Class frmMain
                     ' Element 1 is the text after the first marker. A non-empty line without all
                     ' three markers fails here and goes to the Catch.
                     tokens = Split(inLine, "##")
-                    e = Split(inLine, "$$")
-                    a = Split(inLine, "@@")
+                    valueTokens = Split(inLine, "$$")
+                    typeTokens = Split(inLine, "@@")
                     'Read the range from the 2nd token in the INI file
                     If tokens(1) <> "" Then
                         Rang = tokens(1)
                     End If
-                    If e(1) <> "" Then
-                        Str = e(1)
+                    If valueTokens(1) <> "" Then
+                        Str = valueTokens(1)
                     End If
                     'Read the value from the 3rd token in the INI file
-                    If a(1) <> "" Then
-                        cellvl = a(1)
+                    If typeTokens(1) <> "" Then
+                        cellvl = typeTokens(1)
                     End If
                     'call the GetValue function to fetch data
                     If Not InStr(Str, ">>") = 0 And Not InStr(Str, "<<") = 0 Then
@@ -88,7 +88,7 @@ Partial Public Class frmMain
                 Excel.ActiveWorkbook.Save()
                 ' Only the failure path quits this Excel instance. After a successful save it
                 ' stays running.
-                j = Nothing
+                consolidatedVatBook = Nothing
             End If
             Exit Sub
 
@@ -153,7 +153,7 @@ Partial Public Class frmMain
     ''' </summary>
     Sub CommonVatReport(ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, ByVal formname As String)
         Dim inLine As String
-        Dim flag(), col() As Object
+        Dim rangeTokens(), valueTokens() As Object
         Dim r, strVal As String
         Dim j, sval, posStart, posEnd As Object
         Dim i As Double
@@ -161,10 +161,10 @@ Partial Public Class frmMain
         Dim strReader As StreamReader
         Dim oWorksheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim oBook As Microsoft.Office.Interop.Excel.Workbook
-        Dim xWorkBook As Object
+        Dim xSheet As Object
         r = ""
         strVal = ""
-        xWorkBook = Nothing
+        xSheet = Nothing
         oWorksheet = Nothing
         If defExportType = "E" And Excel Is Nothing Then
             oWorksheet = New Microsoft.Office.Interop.Excel.Worksheet
@@ -187,7 +187,7 @@ Partial Public Class frmMain
             Excel.Sheets(shname).Activate()
             Excel.Visible = False
         ElseIf defExportType = "O" Then
-            xWorkBook = oDoc.getSheets().getByName(shname)
+            xSheet = oDoc.getSheets().getByName(shname)
         End If
         Try
             ' If FormValues.xml is absent, cmn_nodlst keeps its earlier contents.
@@ -202,15 +202,15 @@ Partial Public Class frmMain
                 inLine = strReader.ReadLine()
                 'Process an INI file line only if the line is not empty.
                 If Trim(inLine) <> "" Then
-                    flag = Split(inLine, "##")
-                    col = Split(inLine, "$$")
+                    rangeTokens = Split(inLine, "##")
+                    valueTokens = Split(inLine, "$$")
                     'Read the range from the 2nd token in the INI file 
-                    If flag(1) <> "" Then
-                        r = flag(1)
+                    If rangeTokens(1) <> "" Then
+                        r = rangeTokens(1)
                     End If
                     'Read the value from the 3rd token in the INI file
-                    If col(1) <> "" Then
-                        strVal = col(1)
+                    If valueTokens(1) <> "" Then
+                        strVal = valueTokens(1)
                     End If
                     'call the GetValue function to fetch data
                     If Not InStr(strVal, ">>") = 0 And Not InStr(strVal, "<<") = 0 Then
@@ -244,7 +244,7 @@ Partial Public Class frmMain
                             Excel.Range(r).Value = j
 
                         ElseIf defExportType = "O" Then
-                            xWorkBook.getCellRangeByName(r).SetValue(j)
+                            xSheet.getCellRangeByName(r).SetValue(j)
                         End If
                     Else
                         If defExportType = "E" Then
@@ -252,7 +252,7 @@ Partial Public Class frmMain
                         ElseIf defExportType = "O" Then
                             ' setString stores the value as text in Calc, whereas Excel receives
                             ' the raw value.
-                            xWorkBook.getCellRangeByName(r).setString(getXMLValue(strVal))
+                            xSheet.getCellRangeByName(r).setString(getXMLValue(strVal))
                         End If
                     End If
                 End If
@@ -263,7 +263,7 @@ Partial Public Class frmMain
                 oBook = Nothing
             ElseIf defExportType = "O" Then
                 oDoc.store()
-                xWorkBook = Nothing
+                xSheet = Nothing
             End If
         Catch exception As Exception
             ' The shared instance is released, so the next export starts a new one.

@@ -83,7 +83,7 @@ Partial Public Class frmMain
             ' Total amt is sales minus returns. For example, local 1000 plus CST 200 with returns
             ' of 100 gives 1100. The Doubles are joined as plain text, so they print with the
             ' current culture's number format and no fixed decimals.
-            strHtml = ("<tr><td>Total sales (Local+CST) amount </td>  <td align='right'>" & CDbl(totalsaleamt_L + totalsaleamt_CST) & " </td> <td>" & CDbl(totaltaxamt_L + totaltaxamt_CST) & "</td> <td>" & CDbl(totalsalereturnamt_L + totalsalereturnamt_CST) & " </td> <td>" & CDbl(totalsalereturntaxamt_L + totalsalereturntaxamt_CST) & "</td> <td>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalsalereturnamt_L + totalsalereturnamt_CST)) & " </td> <td>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST)) & "</td>  </tr>")
+            strHtml = ("<tr><td>Total sales (Local+CST) amount </td>  <td align='right'>" & (totalsaleamt_L + totalsaleamt_CST) & " </td> <td>" & (totaltaxamt_L + totaltaxamt_CST) & "</td> <td>" & (totalsalereturnamt_L + totalsalereturnamt_CST) & " </td> <td>" & (totalsalereturntaxamt_L + totalsalereturntaxamt_CST) & "</td> <td>" & (totalsaleamt_L + totalsaleamt_CST - (totalsalereturnamt_L + totalsalereturnamt_CST)) & " </td> <td>" & (totaltaxamt_L + totaltaxamt_CST - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST)) & "</td>  </tr>")
             objWriter.Write(strHtml)
             Dim totalpurchaseamt_L As Double
             Dim totalpurchasetaxamt_L As Double
@@ -106,19 +106,19 @@ Partial Public Class frmMain
             totalpurchasetaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
             totalpurchasereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
             totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
-            strHtml = ("<tr><td>Total Purchase (Local+CST) amount </td>  <td>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST) & " </td> <td>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</td> <td>" & CDbl(totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </td> <td>" & CDbl(totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</td> <td>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </td> <td>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</td> </tr>")
+            strHtml = ("<tr><td>Total Purchase (Local+CST) amount </td>  <td>" & (totalpurchaseamt_L + totalpurchaseamt_CST) & " </td> <td>" & (totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</td> <td>" & (totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </td> <td>" & (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</td> <td>" & (totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </td> <td>" & (totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</td> </tr>")
             objWriter.Write(strHtml)
 
             ' Each column here is the sales figure minus the matching purchase figure. For
             ' example, sales tax 120 less purchase tax 80 shows 40 in the tax column.
-            strHtml = ("<tr><tH>Total payable tax  amount </th>  <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST)) & "</th> <th>" & CDbl(totalsalereturnamt_L + totalsalereturnamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totalsalereturntaxamt_L + totalsalereturntaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST) - (totalsalereturnamt_L + totalsalereturnamt_CST) + (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST) - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST) + (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th>  </tr>")
+            strHtml = ("<tr><tH>Total payable tax  amount </th>  <th>" & (totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST)) & " </th> <th>" & (totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST)) & "</th> <th>" & (totalsalereturnamt_L + totalsalereturnamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & (totalsalereturntaxamt_L + totalsalereturntaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> <th>" & (totalsaleamt_L + totalsaleamt_CST - (totalpurchaseamt_L + totalpurchaseamt_CST) - (totalsalereturnamt_L + totalsalereturnamt_CST) + (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & (totaltaxamt_L + totaltaxamt_CST - (totalpurchasetaxamt_L + totalpurchasetaxamt_CST) - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST) + (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th>  </tr>")
             objWriter.Write(strHtml)
             strHtml = ("</table>")
             objWriter.Write(strHtml)
             Call Header("Local sale percentage wise", "L", 4)
             ' Only non-zero rates are listed here. Rate 0 is reported separately as exempt. A rate
             ' that appears twice in vat_register produces its Local and CST rows twice.
-            Dim Dt_sales As DataTable = CoMMonVariable.SQLCONN.GetDataTable("select TAXPERC from vat_register where TAXPERC<>0", Nothing)
+            Dim Dt_taxrates As DataTable = CoMMonVariable.SQLCONN.GetDataTable("select TAXPERC from vat_register where TAXPERC<>0", Nothing)
             strHtml = ("<table  class='bordered-table' >")
             objWriter.Write(strHtml)
             strHtml = ("<tr><th width=40% > Percentage </td> <th width=10%>Sale amt </td> <th width=10%>Output tax</td> <th width=10%>Return amt </td> <th width=10%>Input tax</td> <th  width=10%>Total amt</th> <th  width=10%>Total tax </th> </tr>")
@@ -126,24 +126,24 @@ Partial Public Class frmMain
             ' Each register rate writes two rows, Local then CST. The loop reuses the _L
             ' variables, so the totals computed earlier are overwritten here, which is why the
             ' sums are read again before the closing Total row.
-            For i = 0 To Dt_sales.Rows.Count - 1
+            For i = 0 To Dt_taxrates.Rows.Count - 1
                 ' The rate is joined into the filter as text, so its string form has to read as a
                 ' number inside the filter expression.
-                totalsaleamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
-                totaltaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
+                totalsaleamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
+                totaltaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
 
-                totalsalereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
-                totalsalereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC'and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
+                totalsalereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
+                totalsalereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC'and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
 
-                strHtml = ("<tr><td>Local " & Dt_sales.Rows(i)("TAXPERC") & "% <td>" & totalsaleamt_L & " </td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td>  <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
+                strHtml = ("<tr><td>Local " & Dt_taxrates.Rows(i)("TAXPERC") & "% <td>" & totalsaleamt_L & " </td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td>  <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
                 objWriter.Write(strHtml)
 
-                totalsaleamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
-                totaltaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
+                totalsaleamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
+                totaltaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
 
-                totalsalereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
-                totalsalereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
-                strHtml = ("<tr><td>CST " & Dt_sales.Rows(i)("TAXPERC") & "% <td>" & totalsaleamt_L & " </td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
+                totalsalereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
+                totalsalereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
+                strHtml = ("<tr><td>CST " & Dt_taxrates.Rows(i)("TAXPERC") & "% <td>" & totalsaleamt_L & " </td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
                 objWriter.Write(strHtml)
 
             Next
@@ -159,7 +159,7 @@ Partial Public Class frmMain
 
             ' Only the sale amount cell goes through Format "0.00". The other cells print the raw
             ' Double text, so two-decimal alignment holds only in that column.
-            strHtml = ("<tr><td width=40%  >Other tax local sales </td> <td> " & Format(CDbl(totalsaleamt_L), "0.00") & "</td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td></tr>")
+            strHtml = ("<tr><td width=40%  >Other tax local sales </td> <td> " & Format(totalsaleamt_L, "0.00") & "</td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td></tr>")
             objWriter.Write(strHtml)
 
             totalsaleamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTAMT) from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
@@ -167,7 +167,7 @@ Partial Public Class frmMain
             totalsalereturnamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTAMT) from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
             totalsalereturntaxamt_L = CoMMonVariable.SQLCONN.GetValueFromTbl("select sum(VV_CSTTAXAMT) from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", True, Nothing, 30)
 
-            strHtml = ("<tr><td width=40%  >Other tax CST sales </td> <td> " & Format(CDbl(totalsaleamt_L), "0.00") & "</td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
+            strHtml = ("<tr><td width=40%  >Other tax CST sales </td> <td> " & Format(totalsaleamt_L, "0.00") & "</td> <td>" & totaltaxamt_L & "</td> <td>" & totalsalereturnamt_L & " </td> <td>" & totalsalereturntaxamt_L & "</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & totaltaxamt_L - totalsalereturntaxamt_L & "</td> </tr>")
             objWriter.Write(strHtml)
 
 
@@ -177,11 +177,11 @@ Partial Public Class frmMain
             totalsalereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =0", "VV_TRANSAMT")
             ' The return and total cells are not formatted, even though the sale cell uses two
             ' decimals.
-            strHtml = ("<tr><td  width=40% >Local excempted sales </td> <td width=10%> " & Format(CDbl(totalsaleamt_L), "0.00") & "</td> <td width=10%> " & "NIL" & "</td> <td>" & totalsalereturnamt_L & " </td> <td width=10%>NIL</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & "NIL" & "</td> </tr>")
+            strHtml = ("<tr><td  width=40% >Local excempted sales </td> <td width=10%> " & Format(totalsaleamt_L, "0.00") & "</td> <td width=10%> " & "NIL" & "</td> <td>" & totalsalereturnamt_L & " </td> <td width=10%>NIL</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & "NIL" & "</td> </tr>")
             objWriter.Write(strHtml)
             totalsaleamt_L = obj.GETVAT_VALUES("VV_TAG = 'S' and VV_TAX_PERC = 0", "VV_CSTAMT")
             totalsalereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'SRBC' and VV_TAX_PERC =0", "VV_CSTAMT")
-            strHtml = ("<tr><td  width=40% >CST excempted sales </td> <td width=10%> " & Format(CDbl(totalsaleamt_L), "0.00") & "</td> <td width=10%> " & "NIL" & "</td> <td>" & totalsalereturnamt_L & " </td> <td width=10%>NIL</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & "NIL" & "</td> </tr>")
+            strHtml = ("<tr><td  width=40% >CST excempted sales </td> <td width=10%> " & Format(totalsaleamt_L, "0.00") & "</td> <td width=10%> " & "NIL" & "</td> <td>" & totalsalereturnamt_L & " </td> <td width=10%>NIL</td> <td>" & totalsaleamt_L - totalsalereturnamt_L & " </td> <td>" & "NIL" & "</td> </tr>")
             objWriter.Write(strHtml)
 
             ' These are the same filters and columns used for the top table. They are read again
@@ -196,7 +196,7 @@ Partial Public Class frmMain
             totalsalereturnamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_CSTAMT")
             totalsalereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'SRBC'", "VV_CSTTAXAMT")
 
-            strHtml = ("<tr><th>Total  </th>  <th align='right'>" & Format(CDbl(totalsaleamt_L + totalsaleamt_CST), "0.00") & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST) & "</td> <th>" & CDbl(totalsalereturnamt_L + totalsalereturnamt_CST) & " </th> <th>" & CDbl(totalsalereturntaxamt_L + totalsalereturntaxamt_CST) & "</th> <th>" & CDbl(totalsaleamt_L + totalsaleamt_CST - (totalsalereturnamt_L + totalsalereturnamt_CST)) & " </th> <th>" & CDbl(totaltaxamt_L + totaltaxamt_CST - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST)) & "</th> </tr>")
+            strHtml = ("<tr><th>Total  </th>  <th align='right'>" & Format(totalsaleamt_L + totalsaleamt_CST, "0.00") & " </th> <th>" & (totaltaxamt_L + totaltaxamt_CST) & "</td> <th>" & (totalsalereturnamt_L + totalsalereturnamt_CST) & " </th> <th>" & (totalsalereturntaxamt_L + totalsalereturntaxamt_CST) & "</th> <th>" & (totalsaleamt_L + totalsaleamt_CST - (totalsalereturnamt_L + totalsalereturnamt_CST)) & " </th> <th>" & (totaltaxamt_L + totaltaxamt_CST - (totalsalereturntaxamt_L + totalsalereturntaxamt_CST)) & "</th> </tr>")
             objWriter.Write(strHtml)
             strHtml = ("</table>")
             objWriter.Write(strHtml)
@@ -205,7 +205,7 @@ Partial Public Class frmMain
             ' Unlike the sales query, this reads every register rate with no TAXPERC<>0 filter. A
             ' zero rate in the register therefore gets Local 0% and CST 0% rows here as well as
             ' the exempt rows below.
-            Dt_sales = CoMMonVariable.SQLCONN.GetDataTable("select TAXPERC from vat_register", Nothing)
+            Dt_taxrates = CoMMonVariable.SQLCONN.GetDataTable("select TAXPERC from vat_register", Nothing)
             ' This table takes its border from the attribute rather than the bordered-table class,
             ' so it does not pick up that style from sample.css.
             strHtml = ("<table border=""1"" >")
@@ -213,22 +213,22 @@ Partial Public Class frmMain
             strHtml = ("<tr><th width=40% > Percentage </th> <th width=10%>purchase amt </th> <th width=10%>Output tax</th> <th width=10%>Return amt </th> <th width=10%>Input tax</th> <th width=10%>Total amt </th> <th width=10%>Total tax</th> </tr>")
             objWriter.Write(strHtml)
 
-            For i = 0 To Dt_sales.Rows.Count - 1
-                totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
-                totalpurchasetaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
+            For i = 0 To Dt_taxrates.Rows.Count - 1
+                totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
+                totalpurchasetaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
 
-                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
-                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC'and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
+                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TRANSAMT")
+                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC'and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_TAXAMT")
 
-                strHtml = ("<tr><td>Local " & Dt_sales.Rows(i)("TAXPERC") & "% <td>" & totalpurchaseamt_L & " </td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
+                strHtml = ("<tr><td>Local " & Dt_taxrates.Rows(i)("TAXPERC") & "% <td>" & totalpurchaseamt_L & " </td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
                 objWriter.Write(strHtml)
 
-                totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
-                totalpurchasetaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
+                totalpurchaseamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
+                totalpurchasetaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
 
-                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
-                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_sales.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
-                strHtml = ("<tr><td>CST " & Dt_sales.Rows(i)("TAXPERC") & "% <td>" & totalpurchaseamt_L & " </td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
+                totalpurchasereturnamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTAMT")
+                totalpurchasereturntaxamt_L = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & Dt_taxrates.Rows(i)("TAXPERC") & "", "VV_CSTTAXAMT")
+                strHtml = ("<tr><td>CST " & Dt_taxrates.Rows(i)("TAXPERC") & "% <td>" & totalpurchaseamt_L & " </td> <td>" & totalpurchasetaxamt_L & "</td> <td>" & totalpurchasereturnamt_L & " </td> <td>" & totalpurchasereturntaxamt_L & "</td> <td>" & totalpurchaseamt_L - totalpurchasereturnamt_L & " </td> <td>" & totalpurchasetaxamt_L - totalpurchasereturntaxamt_L & "</td> </tr>")
                 objWriter.Write(strHtml)
 
             Next
@@ -269,7 +269,7 @@ Partial Public Class frmMain
             totalpurchasereturntaxamt_CST = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             ' The purchase Total row adds the local and CST sums taken just above. It subtracts
             ' the return amounts and return tax to get the net columns.
-            strHtml = ("<tr><th>Total  </th>  <th>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST) & " </th> <th>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</th> <th>" & CDbl(totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </th> <th>" & CDbl(totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</th> <th>" & CDbl(totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & CDbl(totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> </tr>")
+            strHtml = ("<tr><th>Total  </th>  <th>" & (totalpurchaseamt_L + totalpurchaseamt_CST) & " </th> <th>" & (totalpurchasetaxamt_L + totalpurchasetaxamt_CST) & "</th> <th>" & (totalpurchasereturnamt_L + totalpurchasereturnamt_CST) & " </th> <th>" & (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST) & "</th> <th>" & (totalpurchaseamt_L + totalpurchaseamt_CST - (totalpurchasereturnamt_L + totalpurchasereturnamt_CST)) & " </th> <th>" & (totalpurchasetaxamt_L + totalpurchasetaxamt_CST - (totalpurchasereturntaxamt_L + totalpurchasereturntaxamt_CST)) & "</th> </tr>")
             objWriter.Write(strHtml)
             strHtml = ("</table>")
             objWriter.Write(strHtml)

@@ -71,9 +71,7 @@ Module modApplicationPropertyInit_dotNet
     ''' Purpose  :     To get the product name from localdata.ini
     ''' </summary>
     Public Function GetPrdName_AppProperty() As String
-        Dim ProductName As String
-        ProductName = readIniValue(prodpath & "\localdata.ini", "LOCAL", "ProductName")
-        Return ProductName
+        Return readIniValue(prodpath & "\localdata.ini", "LOCAL", "ProductName")
     End Function
 
 

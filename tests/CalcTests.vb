@@ -2,8 +2,8 @@ Imports Microsoft.Office.Interop.Excel
 Imports VATGenerator
 
 ''' <summary>
-''' Exports through the Calc stand-in: defExportType "O", as Form1_Load leaves it where OpenOffice is
-''' installed and Excel is not (the test script registers Excel, so Form1_Load picks "E").
+''' Exports through the Calc stand-in: defExportType "O", as frmMain_Load leaves it where OpenOffice is
+''' installed and Excel is not (the test script registers Excel, so frmMain_Load picks "E").
 ''' Company 1, May 2024: twice April's figures, and no special characters, so no question is asked.
 ''' </summary>
 Public Class CalcTests

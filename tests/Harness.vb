@@ -22,7 +22,7 @@ Public Module Harness
         Return New classConnection(dbname).GetDataTable(text, Nothing)
     End Function
 
-    ''' <summary>Shows the default frmMain instance (Form1_Load runs), answering what it shows.</summary>
+    ''' <summary>Shows the default frmMain instance (frmMain_Load runs), answering what it shows.</summary>
     Public Function OpenMain(Optional ByVal onDialog As Action(Of Form) = Nothing) As frmMain
         Dim f = Global.VATGenerator.My.MyProject.Forms.frmMain
         Answer(Sub() f.Show(), onDialog:=onDialog)

@@ -6,7 +6,7 @@
 --               PRODUCTCODE 6, so the header is acccompanymaster's company 1 and the validation procedure is not run.
 -- Both hold seed.sql's company 1 April 2024 rows (rates 0, 5 and 14.5), amounts x4 in dedbase1 and x5 in rpostracdb,
 -- so every figure of seed.sql's table for f = 1 is multiplied by that factor (e.g. D5PURAMT 17200 / 21500, D5SLSTAX
--- 480 / 600). vat_register starts empty: Form1_Load's LoadTax fills it from TAX (DE) or QryTaxRates (TRAC).
+-- 480 / 600). vat_register starts empty: frmMain_Load's LoadTax fills it from TAX (DE) or QryTaxRates (TRAC).
 -- The DE copies of the Karnataka tables keep seed.sql's special characters (A&B Stores, BDH/10402), so Generate there
 -- asks the special-character question.
 
