@@ -40,10 +40,10 @@ Partial Public Class frmMain
 
             ' A SUCCESS row counts when its stored range covers the whole requested range.
             If SQLCONN.GetValueFromTbl("select count(*) from HQ_VAT_Download_Dtl where hvdd_from_dt<= '" & Format(dtphqfrom.Value, "yyyy-MM-dd") & "' and   hvdd_to_dt >='" & Format(dtphqto.Value, "yyyy-MM-dd") & "' and hvdd_group_id=" & groupcode & " and hvdd_vatarea_id=" & vatareacode & " and hvdd_download_status='SUCCESS'", True, Nothing, 30) <> 0 Then
-                Dim strans As String = MsgBox("The data for same vat area and mentioned period is already available. Do you want to download again? " & vbNewLine & "Click Yes to download data again" & vbNewLine & "Click No to proceed with the existing data available.", MsgBoxStyle.YesNo, "Vat Reporter")
-                ' MsgBox returns a MsgBoxResult, and 7 is No. No keeps the tables already loaded
+                Dim strans As MsgBoxResult = MsgBox("The data for same vat area and mentioned period is already available. Do you want to download again? " & vbNewLine & "Click Yes to download data again" & vbNewLine & "Click No to proceed with the existing data available.", MsgBoxStyle.YesNo, "Vat Reporter")
+                ' No keeps the tables already loaded
                 ' and only shows the report panel. Yes falls through and downloads again.
-                If strans = 7 Then
+                If strans = MsgBoxResult.No Then
                     SQLCONN.ExecuteQry("delete from hq_vat_download_dtl where HVDD_DOWNLOAD_STATUS in('pending','Inprogress')", True, Nothing, 30000)
                     label_visible()
                     pnldownload.Visible = False
@@ -151,17 +151,17 @@ getannexture:
                     For Each file In FileIO.FileSystem.GetFiles(strzipfolderpath)
 
                         strfilename = Path.GetFileName(file)
-                        Dim reader1 As String
+                        Dim columnList As String
                         Using reader As New StreamReader("" & strzipfolderpath & "\" & strfilename & "")
                             Dim line As String = reader.ReadLine
-                            reader1 = BuildColumnList(line)
+                            columnList = BuildColumnList(line)
                         End Using
 
                         ' Each CSV becomes a table named after the file without ".csv". An
                         ' existing table is dropped and recreated, so a reload replaces the old
                         ' data.
                         SQLCONN.ExecuteQry("if exists (select * from sys.objects where name = '" & Replace(Replace(strfilename, ".csv", ""), "'", "''") & "' and type = 'u') drop table " & QuoteSqlName(Replace(strfilename, ".csv", "")) & "", True, Nothing, 30000)
-                        SQLCONN.ExecuteQry("create table " & QuoteSqlName(Replace(strfilename, ".csv", "")) & " (" & reader1 & ")", True, Nothing, 30000)
+                        SQLCONN.ExecuteQry("create table " & QuoteSqlName(Replace(strfilename, ".csv", "")) & " (" & columnList & ")", True, Nothing, 30000)
 
                         ' FIRSTROW = 2 skips the header row that was read above. The field
                         ' terminator must match the ";$" split in BuildColumnList. SQL Server

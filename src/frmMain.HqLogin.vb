@@ -43,26 +43,26 @@ Partial Public Class frmMain
                 Dim dtgroup As New DataTable
                 dtgroup.Columns.Add("VCODE", GetType(Integer))
                 dtgroup.Columns.Add("VNAME", GetType(String))
-                Dim loginuser As JToken = searchresponseobj.First
+                Dim areaToken As JToken = searchresponseobj.First
                 For i = 0 To searchresponseobj.Count - 1
-                    While (loginuser IsNot Nothing)
-                        Dim vatareacode As Integer = loginuser.Item("VATAREACODE").ToString
-                        Dim vatareaname As String = loginuser.Item("VATAREANAME").ToString
+                    While (areaToken IsNot Nothing)
+                        Dim vatareacode As Integer = areaToken.Item("VATAREACODE").ToString
+                        Dim vatareaname As String = areaToken.Item("VATAREANAME").ToString
                         dtgroup.Rows.Add(vatareacode, vatareaname)
-                        Dim groups As JArray = loginuser.Item("GROUPS")
-                        Dim loginuser1 As JToken = groups.First
-                        If loginuser.Item("VATAREACODE") = loginuser.Item("VATAREACODE").ToString Then
-                            While (loginuser1 IsNot Nothing)
-                                Dim VCODE As Integer = loginuser.Item("VATAREACODE").ToString
-                                Dim VNAME As String = loginuser.Item("VATAREANAME").ToString
-                                Dim GNAME As String = loginuser1.Item("GROUPNAME").ToString
-                                Dim GCODE As Integer = loginuser1.Item("GROUPCODE").ToString
+                        Dim groups As JArray = areaToken.Item("GROUPS")
+                        Dim groupToken As JToken = groups.First
+                        If areaToken.Item("VATAREACODE") = areaToken.Item("VATAREACODE").ToString Then
+                            While (groupToken IsNot Nothing)
+                                Dim VCODE As Integer = areaToken.Item("VATAREACODE").ToString
+                                Dim VNAME As String = areaToken.Item("VATAREANAME").ToString
+                                Dim GNAME As String = groupToken.Item("GROUPNAME").ToString
+                                Dim GCODE As Integer = groupToken.Item("GROUPCODE").ToString
                                 dtvatarea.Rows.Add(VCODE, GCODE, VNAME, GNAME)
-                                loginuser1 = loginuser1.Next
+                                groupToken = groupToken.Next
                             End While
                         End If
 
-                        loginuser = loginuser.Next
+                        areaToken = areaToken.Next
                     End While
                 Next
 
@@ -150,11 +150,11 @@ Partial Public Class frmMain
                     Receivestream.Close()
                     Receivestream = New MemoryStream(whole.ToArray)
                 End If
-                Dim size(filelenght) As Byte
-                Dim expfilesize As Int32 = size.Length
+                Dim buffer(filelenght) As Byte
+                Dim expfilesize As Int32 = buffer.Length
                 Dim i As Int32 = 0
                 Do While (expfilesize > 0)
-                    Dim tempsize As Int32 = Receivestream.Read(size, i, expfilesize)
+                    Dim tempsize As Int32 = Receivestream.Read(buffer, i, expfilesize)
                     If (tempsize = 0) Then
                         Exit Do
                     End If
@@ -162,7 +162,7 @@ Partial Public Class frmMain
                     expfilesize = (expfilesize - tempsize)
                 Loop
                 Dim fs As FileStream = New FileStream(zipfilePath, FileMode.OpenOrCreate, FileAccess.Write)
-                fs.Write(size, 0, i)
+                fs.Write(buffer, 0, i)
                 Receivestream.Close()
                 fs.Close()
 
